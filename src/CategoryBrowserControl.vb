@@ -25,10 +25,11 @@ Public Class CategoryBrowserControl
         ''' </summary>
         Function GetCategoryInfo(
             ByVal categoryId As Integer, filterTags() As String,
-            searchText As String, TasortOrder As String, pageNumber As Integer,
+            searchText As String, TasortOrder As String, ByRef pageNumber As Integer,
             ByRef parentId As Integer, ByRef description As String, ByRef categoryPath As String, ByRef childIds() As Integer,
             ByRef childDescriptions() As String, ByRef childSeriesNames() As String,
-            ByRef childSeriesDescriptions() As String, ByRef totalPages As Integer, ByRef childSeriesAvailable As Boolean()) As Integer
+            ByRef childSeriesDescriptions() As String, ByRef totalPages As Integer, ByRef childSeriesAvailable As Boolean(),
+            ByVal ownerWindow As CategoryBrowserControl) As Integer
         Sub FlushChildSeries()
 
         Function GetCategoryDescription(ByVal categoryId As Integer, ByRef parentId As Integer) As String
@@ -628,7 +629,7 @@ Public Class CategoryBrowserControl
                 ' currentId takes the id returned by the source, not categoryId.
                 currentId = source.GetCategoryInfo(categoryId, appliedTags, TagTextBox.Text, currentSortOrder, pageNumber,
         parentId, description, path, childCategoryIds, childCategoryDescriptions,
-        childSeriesNames, childSeriesDescriptions, Me.totalPages, childSeriesAvailableForCountry)
+        childSeriesNames, childSeriesDescriptions, Me.totalPages, childSeriesAvailableForCountry, Me)
 
             Catch ex As System.Runtime.InteropServices.COMException
 
@@ -669,7 +670,7 @@ Public Class CategoryBrowserControl
                 Dim appliedTags As String() = GetActiveTagIds()
                 currentId = source.GetCategoryInfo(categoryId, appliedTags, TagTextBox.Text, currentSortOrder, pageNumber,
         parentId, description, path, childCategoryIds, childCategoryDescriptions,
-        childSeriesNames, childSeriesDescriptions, Me.totalPages, childSeriesAvailableForCountry)
+        childSeriesNames, childSeriesDescriptions, Me.totalPages, childSeriesAvailableForCountry, Me)
 
             Catch ex As System.Runtime.InteropServices.COMException
 

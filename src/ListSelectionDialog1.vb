@@ -3,14 +3,14 @@ Imports System.Runtime.InteropServices
 
 <ComVisible(False)>
 Public Class ListSelectionDialog1
-    Private browser As CategoryBrowserControl1
+    Private browser As CategoryBrowserControl
     Public selectedItem As String = Nothing
     Public selectedItems As String() = Nothing
     Public pendingItem As Integer = -1
     Public listStyle As Integer = 0
     Public activeListBox As ListBox
 
-    Sub New(owner As CategoryBrowserControl1, ByRef items() As String, caption As String, Optional actionButtonText As String = Nothing, Optional defaultItem As Integer = -1, Optional style As Integer = 0, Optional ByRef defaultChecks As String() = Nothing)
+    Sub New(owner As CategoryBrowserControl, ByRef items() As String, caption As String, Optional actionButtonText As String = Nothing, Optional defaultItem As Integer = -1, Optional style As Integer = 0, Optional ByRef defaultChecks As String() = Nothing)
         ' This call is required by the designer.
         InitializeComponent()
 

@@ -9,7 +9,7 @@ Imports System.IO
 ''' </summary>
 Public Class ServerDatabase
     Implements IDatabase
-    Implements CategoryBrowserControl1.ICategorySource1
+    Implements CategoryBrowserControl.ICategorySource
     ''' <summary>
     ''' This is the page size for paged browsing of source and topic indicators.
     ''' </summary>
@@ -29,7 +29,7 @@ Public Class ServerDatabase
     Private pageNumber As Integer = 1
     Private countryId As String = Nothing
     Private counryInfo As WorldBankCountryInfo = Nothing
-    Public Shared wbp As WorldBankParser
+    Friend Shared wbp As WorldBankParser
 
     ' Our URL cache will allow us to avoid multiple fetches of the same URL during processing
     ' Urls remain in the cache for 5 minutes and are then checked against the WB server again
@@ -56,6 +56,7 @@ Public Class ServerDatabase
         Me.numberOfIndicatorsToEvaluate = 100
         tokenizer = New EViewsEdx.JsonReader()
         parser = New WorldBankParser(tokenizer)
+        Module1.serverUrl = server
         ' The shared wbp points to the parser of the most recently constructed instance.
         wbp = parser
     End Sub
@@ -453,7 +454,9 @@ Public Class ServerDatabase
 
     ' Function to start Browser Interface
     Public Function SearchByBrowser(ByVal browserArgs As Object, ByRef attrNames As String) As Object Implements EViewsEdx.IDatabase.SearchByBrowser
-        Return New CategoryBrowserControl1(Me, browserStartupCategory, True)
+        ' The browser looks the selected source up by name, so the source list is read first.
+        ReadAllSources(Nothing)
+        Return New CategoryBrowserControl(Me, browserStartupCategory, True)
     End Function
     Public Sub SearchAbort() Implements EViewsEdx.IDatabase.SearchAbort
         searchEnumerator = Nothing
@@ -549,8 +552,9 @@ Public Class ServerDatabase
                 ' Check for a match on the indicator name
                 Dim key_value As String = (cty.countryIso2Code & "/" & jsi.indicatorId)
 
-                jsi.countryId = cty.countryIso2Code
-                indicatorArrayList.Add(jsi)
+                ' Each match gets its own object, since one indicator matches in several countries.
+                indicatorArrayList.Add(New WorldBankSeriesInfo With {.indicatorId = jsi.indicatorId, .indicatorDescr = jsi.indicatorDescr,
+                    .indicatorFreq = jsi.indicatorFreq, .countryId = cty.countryIso2Code})
                 ' The exception is raised at the first match beyond numberOfIndicatorsToEvaluate,
                 ' that is, the 101st with the value set in New.
                 If indicatorArrayList.Count > Me.numberOfIndicatorsToEvaluate Then
@@ -705,74 +709,79 @@ Public Class ServerDatabase
 
         End Try
         status = response.StatusCode
-        Dim readStream As Stream = response.GetResponseStream()
+        ' The response is closed on every way out, or its connection stays taken.
+        Try
+            Dim readStream As Stream = response.GetResponseStream()
 
-        ' Error replies are read whatever their content type, so ReadErrorReply can parse them.
-        ' Success replies are read only if they are JSON or requireJsonContent is False. Comparing
-        ' 16 characters also accepts values such as "application/json; charset=utf-8".
-        If status >= HttpStatusCode.BadRequest OrElse (Left(request.GetResponse().ContentType, 16) = "application/json" Or Not requireJsonContent) Then
-            ' ContentLength is -1 when the server sends no length, for example with chunked
-            ' transfer. CInt throws OverflowException for lengths above Integer.MaxValue.
-            Dim length As Integer = CInt(response.ContentLength)
+            ' Error replies are read whatever their content type, so ReadErrorReply can parse them.
+            ' Success replies are read only if they are JSON or requireJsonContent is False. Comparing
+            ' 16 characters also accepts values such as "application/json; charset=utf-8".
+            If status >= HttpStatusCode.BadRequest OrElse (Left(request.GetResponse().ContentType, 16) = "application/json" Or Not requireJsonContent) Then
+                ' ContentLength is -1 when the server sends no length, for example with chunked
+                ' transfer. CInt throws OverflowException for lengths above Integer.MaxValue.
+                Dim length As Integer = CInt(response.ContentLength)
 
-            Const START_LENGTH As Integer = 4000
-            If length >= 0 Then
-                ' A length of 0 gives ReDim content(-1), which is an empty array, and the read
-                ' loop is skipped.
-                ReDim content(length - 1)
-                ' Read the whole content in a single pass
-                Dim Readed As Integer = 0
-                Dim readresult As Integer
-                While Readed < length
-                    readresult = readStream.Read(content, Readed, length - Readed)
-                    ' The stream ended before the announced length, so the reply is truncated.
-                    ' False is returned and nothing is cached.
-                    If readresult = 0 Then Return False
-                    Readed += readresult
-                End While
+                Const START_LENGTH As Integer = 4000
+                If length >= 0 Then
+                    ' A length of 0 gives ReDim content(-1), which is an empty array, and the read
+                    ' loop is skipped.
+                    ReDim content(length - 1)
+                    ' Read the whole content in a single pass
+                    Dim Readed As Integer = 0
+                    Dim readresult As Integer
+                    While Readed < length
+                        readresult = readStream.Read(content, Readed, length - Readed)
+                        ' The stream ended before the announced length, so the reply is truncated.
+                        ' False is returned and nothing is cached.
+                        If readresult = 0 Then Return False
+                        Readed += readresult
+                    End While
 
-            Else
-                ' With no announced length the buffer starts at 4000 bytes and doubles whenever it
-                ' is full. For a 10000-byte body it goes 4000, 8000, 16000 and is then trimmed to
-                ' 10000.
-                length = START_LENGTH
+                Else
+                    ' With no announced length the buffer starts at 4000 bytes and doubles whenever it
+                    ' is full. For a 10000-byte body it goes 4000, 8000, 16000 and is then trimmed to
+                    ' 10000.
+                    length = START_LENGTH
 
-                ReDim content(length - 1)
+                    ReDim content(length - 1)
 
-                ' read all the content
-                Dim Readed As Integer = 0
-                Dim readresult As Integer
-                While Readed < length
-                    readresult = readStream.Read(content, Readed, length - Readed)
-                    If readresult = 0 Then Exit While
-                    Readed += readresult
+                    ' read all the content
+                    Dim Readed As Integer = 0
+                    Dim readresult As Integer
+                    While Readed < length
+                        readresult = readStream.Read(content, Readed, length - Readed)
+                        If readresult = 0 Then Exit While
+                        Readed += readresult
 
-                    ' allocate bigger buffer if all room is used
-                    If Readed = length Then
-                        ReDim Preserve content(length * 2 - 1)
-                        length *= 2
-                    End If
-                End While
+                        ' allocate bigger buffer if all room is used
+                        If Readed = length Then
+                            ReDim Preserve content(length * 2 - 1)
+                            length *= 2
+                        End If
+                    End While
 
-                ' This trims the buffer to the bytes actually read. An empty body gives Readed =
-                ' 0, which becomes an empty array.
-                ReDim Preserve content(Readed - 1)
+                    ' This trims the buffer to the bytes actually read. An empty body gives Readed =
+                    ' 0, which becomes an empty array.
+                    ReDim Preserve content(Readed - 1)
+                End If
+
+                ' Fetch was successful; update cache
+                Dim newCacheItem As New URLCacheStructure With {
+                    .Content = content,
+                    .CreateTime = Now()
+                }
+                ' Hashtable.Add throws on a duplicate key. The key is absent here because a fresh
+                ' entry returned early and a stale one was removed above. Error replies that were read
+                ' are stored as well.
+                mhtURLCache.Add(url, newCacheItem)
+
+                ' True only for status codes below 400. An error body is still returned in content.
+                Return status < HttpStatusCode.BadRequest
             End If
-
-            ' Fetch was successful; update cache
-            Dim newCacheItem As New URLCacheStructure With {
-                .Content = content,
-                .CreateTime = Now()
-            }
-            ' Hashtable.Add throws on a duplicate key. The key is absent here because a fresh
-            ' entry returned early and a stale one was removed above. Error replies that were read
-            ' are stored as well.
-            mhtURLCache.Add(url, newCacheItem)
-
-            ' True only for status codes below 400. An error body is still returned in content.
-            Return status < HttpStatusCode.BadRequest
-        End If
-        Return False
+            Return False
+        Finally
+            response.Close()
+        End Try
     End Function
 
     Private Sub ParseSortOrder(ByRef SortOrderCriteria As String, ByVal sortOrderText As String)
@@ -1030,6 +1039,7 @@ Public Class ServerDatabase
                 If selectedSource.Length > 0 Then
                     parser.AddCategory(100000000, "Indicators", categoryId)
                     parser.AddCategory(200000000, "Countries", categoryId)
+                    parser.AddCategory(300000000, "Search", categoryId)
                     parser.AddCategory(400000000, "Topics", categoryId)
                     parser.AddCategory(800000000, "Regions and Income Levels", categoryId)
                 End If
@@ -1055,19 +1065,19 @@ Public Class ServerDatabase
         Return WorldBankParser.TagGroupLookup(tagGroupId)
     End Function
 
-    Public Sub DownloadCategoryContent1(ByVal categoryId As Integer) Implements CategoryBrowserControl1.ICategorySource1.DownloadCategoryContent1
+    Public Sub DownloadCategoryContent1(ByVal categoryId As Integer) Implements CategoryBrowserControl.ICategorySource.DownloadCategoryContent
 
     End Sub
-    Public Sub FlushChildSeries1() Implements CategoryBrowserControl1.ICategorySource1.FlushChildSeries1
+    Public Sub FlushChildSeries1() Implements CategoryBrowserControl.ICategorySource.FlushChildSeries
         parser.FlushChildSeries()
     End Sub
     Public Sub SetSourceId(ByVal sourceText As String)
         selectedSource = sourceText
     End Sub
-    Public Function GetCategoryDescription1(ByVal categoryId As Integer, ByRef parentId As Integer) As String Implements CategoryBrowserControl1.ICategorySource1.GetCategoryDescription1
+    Public Function GetCategoryDescription1(ByVal categoryId As Integer, ByRef parentId As Integer) As String Implements CategoryBrowserControl.ICategorySource.GetCategoryDescription
         Return parser.GetCategoryDescription(categoryId, parentId)
     End Function
-    Public Function GetCategoryInfo1(ByVal categoryId As Integer, ByVal filterTags() As String, ByVal searchText As String, ByVal sortOrderText As String, ByRef pageNumber As Integer, ByRef parentId As Integer, ByRef description As String, ByRef categoryPath As String, ByRef childIds() As Integer, ByRef childDescriptions() As String, ByRef childSeriesNames() As String, ByRef childSeriesDescriptions() As String, ByRef totalPages As Integer, ByRef childSeriesAvailable() As Boolean, ByVal ownerWindow As CategoryBrowserControl1) As Integer Implements CategoryBrowserControl1.ICategorySource1.GetCategoryInfo1
+    Public Function GetCategoryInfo1(ByVal categoryId As Integer, ByVal filterTags() As String, ByVal searchText As String, ByVal sortOrderText As String, ByRef pageNumber As Integer, ByRef parentId As Integer, ByRef description As String, ByRef categoryPath As String, ByRef childIds() As Integer, ByRef childDescriptions() As String, ByRef childSeriesNames() As String, ByRef childSeriesDescriptions() As String, ByRef totalPages As Integer, ByRef childSeriesAvailable() As Boolean, ByVal ownerWindow As CategoryBrowserControl) As Integer Implements CategoryBrowserControl.ICategorySource.GetCategoryInfo
         parser.SetOwnerWindow(ownerWindow)
         Dim pageInfo As WordBankPageInfo = Nothing
         ' CacheCategoryInfo may return a different id, for example the root for a negative id. The
@@ -1083,43 +1093,43 @@ Public Class ServerDatabase
         parser.GetCategoryInfo(categoryId, parentId, description, categoryPath, pageNumber, childIds, childDescriptions, childSeriesNames, childSeriesDescriptions, totalPages, childSeriesAvailable)
         Return categoryId
     End Function
-    Public Function GetCategoryLink1(ByVal categoryId As Integer) As String Implements CategoryBrowserControl1.ICategorySource1.GetCategoryLink1
+    Public Function GetCategoryLink1(ByVal categoryId As Integer) As String Implements CategoryBrowserControl.ICategorySource.GetCategoryLink
         Return parser.GetCategoryLink(categoryId)
     End Function
-    Public Function GetCategoryTags1(ByVal categoryId As Integer, ByVal activeTags() As String, ByRef tagIds As System.Collections.ArrayList) As Boolean Implements CategoryBrowserControl1.ICategorySource1.GetCategoryTags1
+    Public Function GetCategoryTags1(ByVal categoryId As Integer, ByVal activeTags() As String, ByRef tagIds As System.Collections.ArrayList) As Boolean Implements CategoryBrowserControl.ICategorySource.GetCategoryTags
         Return False
     End Function
-    Public Function GetCategoryUpdateInfo1(ByVal categoryId As Integer, ByRef updates() As String) As Boolean Implements CategoryBrowserControl1.ICategorySource1.GetCategoryUpdateInfo1
+    Public Function GetCategoryUpdateInfo1(ByVal categoryId As Integer, ByRef updates() As String) As Boolean Implements CategoryBrowserControl.ICategorySource.GetCategoryUpdateInfo
         Return False
     End Function
-    Public Function GetSeriesCategories1(ByVal seriesid As String, ByRef categoryIds As ArrayList) As Boolean Implements CategoryBrowserControl1.ICategorySource1.GetSeriesCategories1
+    Public Function GetSeriesCategories1(ByVal seriesid As String, ByRef categoryIds As ArrayList) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesCategories
         Return False
     End Function
-    Public Function GetSeriesRelease1(ByVal seriesid As String, ByRef releaseId As Integer) As Boolean Implements CategoryBrowserControl1.ICategorySource1.GetSeriesRelease1
+    Public Function GetSeriesRelease1(ByVal seriesid As String, ByRef releaseId As Integer) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesRelease
         Return False
     End Function
-    Public Function GetSeriesTags1(ByVal seriesId As String, ByRef tagIds As System.Collections.ArrayList) As Boolean Implements CategoryBrowserControl1.ICategorySource1.GetSeriesTags1
+    Public Function GetSeriesTags1(ByVal seriesId As String, ByRef tagIds As System.Collections.ArrayList) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesTags
         Return False
     End Function
-    Public Function GetSeriesUpdateInfo1(ByVal seriesId As String, ByRef updates() As String) As Boolean Implements CategoryBrowserControl1.ICategorySource1.GetSeriesUpdateInfo1
+    Public Function GetSeriesUpdateInfo1(ByVal seriesId As String, ByRef updates() As String) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesUpdateInfo
         Return False
     End Function
-    Public Function GetTagDescription1(ByVal tagid As String) As String Implements CategoryBrowserControl1.ICategorySource1.GetTagDescription1
+    Public Function GetTagDescription1(ByVal tagid As String) As String Implements CategoryBrowserControl.ICategorySource.GetTagDescription
         Return Nothing
     End Function
-    Public Function GetTagGroupContents1(ByVal tagGroupId As String, ByVal itemLimit As Integer, ByRef limitExceeded As Boolean, ByVal requiredItem As String) As String() Implements CategoryBrowserControl1.ICategorySource1.GetTagGroupContents1
+    Public Function GetTagGroupContents1(ByVal tagGroupId As String, ByVal itemLimit As Integer, ByRef limitExceeded As Boolean, ByVal requiredItem As String) As String() Implements CategoryBrowserControl.ICategorySource.GetTagGroupContents
         Return Nothing
     End Function
-    Public Function GetTagGroupId1(ByVal tagid As String) As String Implements CategoryBrowserControl1.ICategorySource1.GetTagGroupId1
+    Public Function GetTagGroupId1(ByVal tagid As String) As String Implements CategoryBrowserControl.ICategorySource.GetTagGroupId
         Return Nothing
     End Function
-    Public Function GetTagGroupIds1(ByVal forAddFilter As Boolean) As String() Implements CategoryBrowserControl1.ICategorySource1.GetTagGroupIds1
+    Public Function GetTagGroupIds1(ByVal forAddFilter As Boolean) As String() Implements CategoryBrowserControl.ICategorySource.GetTagGroupIds
+        Return New String() {}
+    End Function
+    Public Function GetTagSiblings1(ByVal tagId As String, ByRef tagGroupId As String, ByVal itemLimit As Integer, ByRef limitExceeded As Boolean, ByVal requiredItem As String) As String() Implements CategoryBrowserControl.ICategorySource.GetTagSiblings
         Return Nothing
     End Function
-    Public Function GetTagSiblings1(ByVal tagId As String, ByRef tagGroupId As String, ByVal itemLimit As Integer, ByRef limitExceeded As Boolean, ByVal requiredItem As String) As String() Implements CategoryBrowserControl1.ICategorySource1.GetTagSiblings1
-        Return Nothing
-    End Function
-    Public Function GetTagGroupLabel1(ByVal tagGroupId As String) As String Implements CategoryBrowserControl1.ICategorySource1.GetTagGroupLabel1
+    Public Function GetTagGroupLabel1(ByVal tagGroupId As String) As String Implements CategoryBrowserControl.ICategorySource.GetTagGroupLabel
         Dim info As WorldBankTagGroupInfo = GetWorldBankGroupInfo(tagGroupId)
         If Not info Is Nothing Then
             Return info.tagGroupDescription
@@ -1127,19 +1137,24 @@ Public Class ServerDatabase
             Return Nothing
         End If
     End Function
-    Public Function GetWorldBankGroupInfo1(ByVal tagGroupId As String) As WorldBankTagGroupInfo Implements CategoryBrowserControl1.ICategorySource1.GetWorldBankGroupInfo1
+    Public Function GetWorldBankGroupInfo1(ByVal tagGroupId As String) As WorldBankTagGroupInfo
         Return WorldBankParser.TagGroupLookup(tagGroupId)
     End Function
-    Public Sub PrepareJump1(ByVal categoryId As Integer) Implements CategoryBrowserControl1.ICategorySource1.PrepareJump1
+    Public Sub PrepareJump1(ByVal categoryId As Integer) Implements CategoryBrowserControl.ICategorySource.PrepareJump
     End Sub
-    Public Sub SaveRealtime1(ByVal realtime As DateTime) Implements CategoryBrowserControl1.ICategorySource1.SaveRealtime1
+    Public Sub SaveRealtime1(ByVal realtime As DateTime) Implements CategoryBrowserControl.ICategorySource.SaveRealtime
     End Sub
-    Public Sub SaveSearchText1(ByVal searchText As String) Implements CategoryBrowserControl1.ICategorySource1.SaveSearchText1
+    Public Sub SaveStartupCategory1(ByVal categoryId As Integer) Implements CategoryBrowserControl.ICategorySource.SaveStartupCategory
+        browserStartupCategory = categoryId
+    End Sub
+    Public Sub SetPageButtonEnabled1(ByVal iNext As Integer, ByVal iPrevious As Integer) Implements CategoryBrowserControl.ICategorySource.SetPageButtonEnabled
+    End Sub
+    Public Sub SaveSearchText1(ByVal searchText As String) Implements CategoryBrowserControl.ICategorySource.SaveSearchText
         seriesSearchText = Trim(searchText)
     End Sub
     ' This procedure accepts a list of series IDs and translates them into a list of frequency-qualified ones.
     ' These series IDs are then used to build the enumerator over the selected series.
-    Public Sub PrepareBrowserSelection1(ByVal selectedIds() As String, Optional suffix() As String = Nothing) Implements CategoryBrowserControl1.ICategorySource1.PrepareBrowserSelection1
+    Public Sub PrepareBrowserSelection1(ByVal selectedIds() As String, Optional suffix() As String = Nothing) Implements CategoryBrowserControl.ICategorySource.PrepareBrowserSelection
         Dim iFreqQualSeriesCounter As Integer = 0 'Integer to be used when incrementing through the size of our freqQualifiedSeriesArray
         ' The array starts with one slot per selected id. The first match resizes it to the number
         ' of matches found, so with no match at all it keeps its original length with every
@@ -1181,7 +1196,7 @@ Public Class ServerDatabase
         selectedIds = freqQualifiedSeriesArray
         Me.searchEnumerator = Me.parser.GetSelectedSeriesEnumerator(selectedIds)
     End Sub
-    Public Sub SetPageNumber1(ByVal categoryId As Integer, ByVal pageNo As Integer) Implements CategoryBrowserControl1.ICategorySource1.SetPageNumber1
+    Public Sub SetPageNumber1(ByVal categoryId As Integer, ByVal pageNo As Integer) Implements CategoryBrowserControl.ICategorySource.SetPageNumber
         pageNumber = pageNo
         ' State 0 satisfies the reload test in CacheCategoryInfo, so the next request for this
         ' category fetches again.

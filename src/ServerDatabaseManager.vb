@@ -18,10 +18,10 @@ Public Class ServerDatabaseManager
     Public Const myProgId As String = "EdxWorldBank.DatabaseManager"
 
     ''' <summary>
-    ''' Host and path with no scheme. It is reported as server= in GetAttributes and forced onto
+    ''' Host and path with no scheme, from EDX_WORLDBANK_SERVER when that is set. It is reported as server= in GetAttributes and forced onto
     ''' every database in OpenDb.
     ''' </summary>
-    Private defaultServerUrl As String = "api.worldbank.org/v2"
+    Private defaultServerUrl As String = If(Environment.GetEnvironmentVariable("EDX_WORLDBANK_SERVER"), "api.worldbank.org/v2")
 
 
     Public Sub AdjustSearchNamePattern(ByRef objectIdPattern As String) Implements IDatabaseManager.AdjustSearchNamePattern
@@ -93,6 +93,15 @@ Public Class ServerDatabaseManager
         Next
         Return ids
     End Function
+
+    ''' <summary>
+    ''' Adds the server's sources to dbList as WorldBankSourceIfo items.
+    ''' </summary>
+    Private Sub GetSources(ByRef dbList As ArrayList)
+        Dim db As New ServerDatabase("", defaultServerUrl, Nothing, Nothing)
+        db.ReadAllSources(dbList)
+        db.Close()
+    End Sub
 
     Public Function OpenDb(databaseId As String, oc_mode As OpenCreateMode, rw_mode As ReadWriteMode, server As String, username As String, password As String) As IDatabase Implements IDatabaseManager.OpenDb
         ' The server passed by the host is ignored, so every database opens against

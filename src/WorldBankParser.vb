@@ -54,7 +54,7 @@ Class WorldBankParser
 
     Private cachedSourcesInfo As Hashtable = Nothing
 
-    Private ownerWindow As CategoryBrowserControl1 = Nothing
+    Private ownerWindow As CategoryBrowserControl = Nothing
     Private mfrmProgressBar As frmProgressBar
 
     ''' <summary>
@@ -117,8 +117,8 @@ Class WorldBankParser
     End Sub
 
     ''' <summary>
-    ''' Fills slots 0 to 4 but leaves seriesAttributeBufferCount as it is, so readers see these
-    ''' entries only up to the current count. start and end default to today's date text.
+    ''' Fills slots 0 to 4 and empties the observations, for a series with none. start and end
+    ''' default to today's date text.
     ''' </summary>
     Public Sub InitAttributeValues(indicatorId As String)
         If (seriesAttributeBufferSize < 0) Then
@@ -141,6 +141,8 @@ Class WorldBankParser
 
         seriesAttributeBufferNames(4) = "end"
         seriesAttributeBufferVals(4) = Today.ToString
+        seriesAttributeBufferCount = 5
+        seriesObsBufferCount = 0
     End Sub
 
     Public Sub ReadSeriesAttributesFromCache(ByRef attr As Object)
@@ -231,7 +233,7 @@ Class WorldBankParser
     Public Function ReadErrorReply(ByRef errorCode As Integer, ByRef errorMessage As String) As Boolean
 
         ReadToken()
-        If t <> JsonTokenType.JSON_ERROR Then
+        If t <> JsonTokenType.JSON_ARRAY_BEGIN Then
             Return False
         End If
 
@@ -2757,7 +2759,7 @@ Class WorldBankParser
         End If
         Return -1
     End Function
-    Public Sub SetOwnerWindow(browserWindow As CategoryBrowserControl1)
+    Public Sub SetOwnerWindow(browserWindow As CategoryBrowserControl)
         ownerWindow = browserWindow
     End Sub
 

@@ -1,0 +1,58 @@
+#!/usr/bin/env bash
+# ./run.sh test            installs what is missing, builds, starts the stand-in server, runs the tests
+# ./run.sh host ARGS...    builds, starts the stand-in server, runs the example host with ARGS
+set -euo pipefail
+cd "$(dirname "$0")"
+top=$PWD
+work=$top/.run                      # scratch: certificate, server log, host and test working directory
+port=8443
+
+install() {
+  local pkgs="mono-devel libmono-system-windows-forms4.0-cil xvfb xauth openssl curl ca-certificates-mono"
+  if ! dpkg -s $pkgs >/dev/null 2>&1; then
+    apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y $pkgs
+  fi
+}
+
+build() {
+  dotnet build EdxWorldBank.slnx -v q -nologo
+}
+
+# Starts the World Bank stand-in on localhost with a certificate Mono trusts, and points the code at it.
+start_server() {
+  mkdir -p "$work"
+  if [ ! -f "$work/cert.pem" ]; then
+    openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj /CN=localhost \
+      -addext subjectAltName=DNS:localhost -keyout "$work/key.pem" -out "$work/cert.pem" 2>/dev/null
+  fi
+  cert-sync --user "$work/cert.pem" >/dev/null
+  dotnet stubs/WorldBankServer/bin/Debug/net10.0/WorldBankServer.dll $port "$work/cert.pem" "$work/key.pem" >"$work/server.log" 2>&1 &
+  server=$!
+  trap 'kill $server 2>/dev/null || true' EXIT
+  for _ in $(seq 60); do
+    curl -sk "https://localhost:$port/v2/sources?format=json" >/dev/null && break
+    sleep 0.5
+  done
+  export EDX_WORLDBANK_SERVER=localhost:$port/v2
+}
+
+case "${1:-}" in
+  test)
+    install
+    build
+    start_server
+    rm -f "$work/c:\\temp\\all_indicators.json"
+    cd "$work"
+    xvfb-run -a mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
+      "$top/tests/EdxWorldBank.Tests/bin/Debug/net48/EdxWorldBank.Tests.dll"
+    ;;
+  host)
+    shift
+    build >/dev/null
+    start_server
+    cd "$work"
+    xvfb-run -a mono "$top/examples/EdxHost/bin/Debug/net48/EdxHost.exe" "$@"
+    ;;
+  *)
+    sed -n '2,3p' "$0"; exit 2 ;;
+esac

@@ -1,0 +1,3 @@
+Public Class InputTagDialog
+
+End Class
