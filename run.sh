@@ -28,6 +28,7 @@ start_server() {
   cert-sync --user "$work/cert.pem" >/dev/null
   dotnet stubs/WorldBankServer/bin/Debug/net10.0/WorldBankServer.dll $port "$work/cert.pem" "$work/key.pem" >"$work/server.log" 2>&1 &
   server=$!
+  disown
   trap 'kill $server 2>/dev/null || true' EXIT
   for _ in $(seq 60); do
     curl -sk "https://localhost:$port/v2/sources?format=json" >/dev/null && break
