@@ -4,11 +4,11 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 top=$PWD
-work=$top/.run                      # scratch: certificate, server log, host and test working directory
+work=$top/.run                      # scratch: server log, host and test working directory
 port=8443
 
 install() {
-  local pkgs="mono-devel libmono-system-windows-forms4.0-cil xvfb xauth openssl curl ca-certificates-mono"
+  local pkgs="mono-devel libmono-system-windows-forms4.0-cil xvfb xauth curl ca-certificates-mono"
   if ! dpkg -s $pkgs >/dev/null 2>&1; then
     apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y $pkgs
   fi
@@ -21,12 +21,8 @@ build() {
 # Starts the World Bank stand-in on localhost with a certificate Mono trusts, and points the code at it.
 start_server() {
   mkdir -p "$work"
-  if [ ! -f "$work/cert.pem" ]; then
-    openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj /CN=localhost \
-      -addext subjectAltName=DNS:localhost -keyout "$work/key.pem" -out "$work/cert.pem" 2>/dev/null
-  fi
-  cert-sync --user "$work/cert.pem" >/dev/null
-  dotnet stubs/WorldBankServer/bin/Debug/net10.0/WorldBankServer.dll $port "$work/cert.pem" "$work/key.pem" >"$work/server.log" 2>&1 &
+  cert-sync --user stubs/WorldBankServer/cert.pem >/dev/null
+  dotnet stubs/WorldBankServer/bin/Debug/net10.0/WorldBankServer.dll $port stubs/WorldBankServer/cert.pem stubs/WorldBankServer/key.pem >"$work/server.log" 2>&1 &
   server=$!
   disown
   trap 'kill $server 2>/dev/null || true' EXIT
@@ -52,7 +48,8 @@ case "${1:-}" in
     build >/dev/null
     start_server
     cd "$work"
-    xvfb-run -a mono "$top/examples/EdxHost/bin/Debug/net48/EdxHost.exe" "$@"
+    if [ -n "${DISPLAY:-}" ]; then x=(); else x=(xvfb-run -a); fi      # a screen of its own when there is none
+    "${x[@]}" mono "$top/examples/EdxHost/bin/Debug/net48/EdxHost.exe" "$@"
     ;;
   *)
     sed -n '2,3p' "$0"; exit 2 ;;
