@@ -30,6 +30,7 @@ start_server() {
     curl -sk "https://localhost:$port/v2/sources?format=json" >/dev/null && break
     sleep 0.5
   done
+  kill -0 $server 2>/dev/null || { cat "$work/server.log"; exit 1; }
   export EDX_WORLDBANK_SERVER=localhost:$port/v2
 }
 
