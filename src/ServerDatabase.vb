@@ -553,7 +553,7 @@ Public Class ServerDatabase
                 Dim key_value As String = (cty.countryIso2Code & "/" & jsi.indicatorId)
 
                 ' Each match gets its own object, since one indicator matches in several countries.
-                indicatorArrayList.Add(New WorldBankSeriesInfo With {.indicatorId = jsi.indicatorId, .indicatorDescr = jsi.indicatorDescr,
+                indicatorArrayList.Add(New WorldBankSeriesInfo With {.indicatorId = jsi.indicatorId, .indicatorDescr = jsi.indicatorName,
                     .indicatorFreq = jsi.indicatorFreq, .countryId = cty.countryIso2Code})
                 ' The exception is raised at the first match beyond numberOfIndicatorsToEvaluate,
                 ' that is, the 101st with the value set in New.
@@ -921,9 +921,9 @@ Public Class ServerDatabase
                 End If
                 parser.AddCategory(categoryId, "Search", 500000000)
                 Dim strSearchText As String = Nothing
-                ' The search text is escaped before use. Nothing or an empty string loads no
-                ' results.
-                strSearchText = Me.EscapeParameterValue(searchText)
+                ' The search text is matched against indicator names as typed. Nothing or an
+                ' empty string loads no results.
+                strSearchText = searchText
                 If Len(strSearchText) > 0 Then ' Load the results of the search automatically
                     If Not Me.FindIndicatorsInSource(categoryId, parser.GetSourceId(selectedSource), strSearchText) Then
                         categoryId = 900000000

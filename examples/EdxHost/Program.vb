@@ -17,7 +17,7 @@ Module Program
             ElseIf args(0) = "ids" Then
                 Dim ids As String(,) = manager.GetDatabaseIds(Nothing, Nothing, Nothing)
                 For row = 0 To ids.GetUpperBound(0)
-                    Console.WriteLine(ids(row, 0) & vbTab & ids(row, 2))
+                    If ids(row, 0) IsNot Nothing Then Console.WriteLine(ids(row, 0) & vbTab & ids(row, 2))
                 Next
             Else
                 db = manager.OpenDb(args(1), OpenCreateMode.OpenExisting, ReadWriteMode.ReadOnlyMode, Nothing, Nothing, Nothing)
@@ -53,6 +53,7 @@ Module Program
     End Function
 
     Sub PrintAttributes(attr As Object)
+        If attr Is Nothing Then Return ' ReadObjectAttributes leaves it so for a series with no observations
         For row = 0 To attr.GetUpperBound(0)
             If attr(row, 0) IsNot Nothing Then Console.WriteLine(attr(row, 0) & "=" & attr(row, 1))
         Next

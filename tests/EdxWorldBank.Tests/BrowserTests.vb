@@ -99,9 +99,9 @@ Public Class BrowserTests
     Public Sub TheSearchViewListsTheSourcesMatchingIndicators()
         Open("Search")
         Assert.True(browser.TagTextBox.Visible)
-        browser.TagTextBox.Text = "growth"
+        browser.TagTextBox.Text = "gdp growth"
         Raise(browser.TagTextBox, "OnKeyPress", New KeyPressEventArgs(ChrW(13)))
-        Assert.Equal({"..", "GDP growth (annual %)(NY.GDP.MKTP.KD.ZG)", "Population growth (annual %)(SP.POP.GROW)"}, Texts())
+        Assert.Equal({"..", "GDP growth (annual %)(NY.GDP.MKTP.KD.ZG)"}, Texts())
     End Sub
 
     <Fact>

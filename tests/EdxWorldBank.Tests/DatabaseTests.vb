@@ -63,6 +63,7 @@ Public Class DatabaseTests
         Dim objectId As String = Nothing, attr As Object = Nothing
         While db.SearchNext(objectId, attr)
             found.Add(objectId)
+            Assert.Contains("description=Population growth (annual %)", Attributes(attr))
         End While
         db.SearchAbort()
         Assert.Equal({"BR/SP.POP.GROW", "GB/SP.POP.GROW", "JP/SP.POP.GROW", "US/SP.POP.GROW"}, found.OrderBy(Function(s) s))
