@@ -710,78 +710,76 @@ Public Class ServerDatabase
         End Try
         status = response.StatusCode
         ' The response is closed on every way out, or its connection stays taken.
-        Try
-            Dim readStream As Stream = response.GetResponseStream()
+        Dim readStream As Stream = response.GetResponseStream()
 
-            ' Error replies are read whatever their content type, so ReadErrorReply can parse them.
-            ' Success replies are read only if they are JSON or requireJsonContent is False. Comparing
-            ' 16 characters also accepts values such as "application/json; charset=utf-8".
-            If status >= HttpStatusCode.BadRequest OrElse (Left(request.GetResponse().ContentType, 16) = "application/json" Or Not requireJsonContent) Then
-                ' ContentLength is -1 when the server sends no length, for example with chunked
-                ' transfer. CInt throws OverflowException for lengths above Integer.MaxValue.
-                Dim length As Integer = CInt(response.ContentLength)
+        ' Error replies are read whatever their content type, so ReadErrorReply can parse them.
+        ' Success replies are read only if they are JSON or requireJsonContent is False. Comparing
+        ' 16 characters also accepts values such as "application/json; charset=utf-8".
+        If status >= HttpStatusCode.BadRequest OrElse (Left(request.GetResponse().ContentType, 16) = "application/json" Or Not requireJsonContent) Then
+            ' ContentLength is -1 when the server sends no length, for example with chunked
+            ' transfer. CInt throws OverflowException for lengths above Integer.MaxValue.
+            Dim length As Integer = CInt(response.ContentLength)
 
-                Const START_LENGTH As Integer = 4000
-                If length >= 0 Then
-                    ' A length of 0 gives ReDim content(-1), which is an empty array, and the read
-                    ' loop is skipped.
-                    ReDim content(length - 1)
-                    ' Read the whole content in a single pass
-                    Dim Readed As Integer = 0
-                    Dim readresult As Integer
-                    While Readed < length
-                        readresult = readStream.Read(content, Readed, length - Readed)
-                        ' The stream ended before the announced length, so the reply is truncated.
-                        ' False is returned and nothing is cached.
-                        If readresult = 0 Then Return False
-                        Readed += readresult
-                    End While
+            Const START_LENGTH As Integer = 4000
+            If length >= 0 Then
+                ' A length of 0 gives ReDim content(-1), which is an empty array, and the read
+                ' loop is skipped.
+                ReDim content(length - 1)
+                ' Read the whole content in a single pass
+                Dim Readed As Integer = 0
+                Dim readresult As Integer
+                While Readed < length
+                    readresult = readStream.Read(content, Readed, length - Readed)
+                    ' The stream ended before the announced length, so the reply is truncated.
+                    ' False is returned and nothing is cached.
+                    If readresult = 0 Then response.Close() : Return False
+                    Readed += readresult
+                End While
 
-                Else
-                    ' With no announced length the buffer starts at 4000 bytes and doubles whenever it
-                    ' is full. For a 10000-byte body it goes 4000, 8000, 16000 and is then trimmed to
-                    ' 10000.
-                    length = START_LENGTH
+            Else
+                ' With no announced length the buffer starts at 4000 bytes and doubles whenever it
+                ' is full. For a 10000-byte body it goes 4000, 8000, 16000 and is then trimmed to
+                ' 10000.
+                length = START_LENGTH
 
-                    ReDim content(length - 1)
+                ReDim content(length - 1)
 
-                    ' read all the content
-                    Dim Readed As Integer = 0
-                    Dim readresult As Integer
-                    While Readed < length
-                        readresult = readStream.Read(content, Readed, length - Readed)
-                        If readresult = 0 Then Exit While
-                        Readed += readresult
+                ' read all the content
+                Dim Readed As Integer = 0
+                Dim readresult As Integer
+                While Readed < length
+                    readresult = readStream.Read(content, Readed, length - Readed)
+                    If readresult = 0 Then Exit While
+                    Readed += readresult
 
-                        ' allocate bigger buffer if all room is used
-                        If Readed = length Then
-                            ReDim Preserve content(length * 2 - 1)
-                            length *= 2
-                        End If
-                    End While
+                    ' allocate bigger buffer if all room is used
+                    If Readed = length Then
+                        ReDim Preserve content(length * 2 - 1)
+                        length *= 2
+                    End If
+                End While
 
-                    ' This trims the buffer to the bytes actually read. An empty body gives Readed =
-                    ' 0, which becomes an empty array.
-                    ReDim Preserve content(Readed - 1)
-                End If
-
-                ' Fetch was successful; update cache
-                Dim newCacheItem As New URLCacheStructure With {
-                    .Content = content,
-                    .CreateTime = Now()
-                }
-                ' Hashtable.Add throws on a duplicate key. The key is absent here because a fresh
-                ' entry returned early and a stale one was removed above. Error replies that were read
-                ' are stored as well.
-                mhtURLCache.Add(url, newCacheItem)
-
-                ' True only for status codes below 400. An error body is still returned in content.
-                Return status < HttpStatusCode.BadRequest
+                ' This trims the buffer to the bytes actually read. An empty body gives Readed =
+                ' 0, which becomes an empty array.
+                ReDim Preserve content(Readed - 1)
             End If
-            Return False
-        Finally
+
             response.Close()
-        End Try
+            ' Fetch was successful; update cache
+            Dim newCacheItem As New URLCacheStructure With {
+                .Content = content,
+                .CreateTime = Now()
+            }
+            ' Hashtable.Add throws on a duplicate key. The key is absent here because a fresh
+            ' entry returned early and a stale one was removed above. Error replies that were read
+            ' are stored as well.
+            mhtURLCache.Add(url, newCacheItem)
+
+            ' True only for status codes below 400. An error body is still returned in content.
+            Return status < HttpStatusCode.BadRequest
+        End If
+        response.Close()
+        Return False
     End Function
 
     Private Sub ParseSortOrder(ByRef SortOrderCriteria As String, ByVal sortOrderText As String)
