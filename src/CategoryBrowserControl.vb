@@ -660,6 +660,10 @@ Public Class CategoryBrowserControl
 
     Sub LoadCountries(ByVal categoryId As Integer)
 
+        ' The countries are cached in the source only. These locals take the reply, so the category
+        ' on show keeps its id, parent, path, children and page count.
+        Dim currentId, parentId, countriesPages As Integer, description, path As String, childCategoryIds() As Integer,
+            childCategoryDescriptions(), childSeriesNames(), childSeriesDescriptions() As String, childSeriesAvailableForCountry() As Boolean
         Dim slashIndex As Integer = PageNo.Text.LastIndexOf("/")
         pageNumber = CInt(PageNo.Text.Substring(0, slashIndex))
 
@@ -670,7 +674,7 @@ Public Class CategoryBrowserControl
                 Dim appliedTags As String() = GetActiveTagIds()
                 currentId = source.GetCategoryInfo(categoryId, appliedTags, TagTextBox.Text, currentSortOrder, pageNumber,
         parentId, description, path, childCategoryIds, childCategoryDescriptions,
-        childSeriesNames, childSeriesDescriptions, Me.totalPages, childSeriesAvailableForCountry, Me)
+        childSeriesNames, childSeriesDescriptions, countriesPages, childSeriesAvailableForCountry, Me)
 
             Catch ex As System.Runtime.InteropServices.COMException
 
@@ -721,7 +725,9 @@ Public Class CategoryBrowserControl
 
                         If IsNumeric(item.Name) Then
 
-                            ' Child category
+                            ' Child category, from its first page
+                            pageNumber = 1
+                            PageNo.Text = pageNumber & "/" & totalPages
                             LoadCategory(CInt(item.Name))
 
                         Else
@@ -937,7 +943,7 @@ Public Class CategoryBrowserControl
             End If
             Dim taginfo As ActiveTagInfo = activeTags(tagGroupTagIndex)
             taginfo.tagId = StrConv(tagId, VbStrConv.Lowercase)
-            taginfo.disabledTagId = False
+            taginfo.disabledTagId = Nothing
 
         Else
             ' New tag group.
@@ -1406,12 +1412,16 @@ Public Class CategoryBrowserControl
 
                 Case ".."
 
+                    pageNumber = 1
+                    PageNo.Text = pageNumber & "/" & totalPages
                     LoadCategory(parentId, Me.currentId)
 
                 Case Else
 
                     If IsNumeric(item.Name) Then
 
+                        pageNumber = 1
+                        PageNo.Text = pageNumber & "/" & totalPages
                         LoadCategory(CInt(item.Name))
 
                     Else

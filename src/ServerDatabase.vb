@@ -46,6 +46,7 @@ Public Class ServerDatabase
     Private Structure URLCacheStructure
         Public Content() As Byte
         Public CreateTime As DateTime
+        Public Status As HttpStatusCode
     End Structure
     Const CACHE_LIVE_TIME_MIN As Integer = 5
 
@@ -177,7 +178,7 @@ Public Class ServerDatabase
                         Throw New COMException("server returned unexpected content", -2147219387)
                     End If
                 Else
-                    tokenizer.AttachToData(content)
+                    tokenizer.AttachToData(c2)
                     Dim errcode2 As Integer
                     Dim errtext2 As String = Nothing
                     If Not parser.ReadErrorReply(errcode2, errtext2) Then
@@ -296,7 +297,7 @@ Public Class ServerDatabase
                 ' arrive on one page.
                 url = baseUrl & "/indicators?" & f & "&per_page=" & Pi.total
                 If Not FetchUrl(url, content2, code, True) Then
-                    tokenizer.AttachToData(content)
+                    tokenizer.AttachToData(content2)
                     Dim errcode As Integer
                     Dim errtext As String = Nothing
                     If Not parser.ReadErrorReply(errcode, errtext) Then
@@ -418,7 +419,7 @@ Public Class ServerDatabase
                     Throw New COMException("server returned unexpected content", -2147219387)
                 End If
             Else
-                tokenizer.AttachToData(content)
+                tokenizer.AttachToData(content2)
                 Dim errcode As Integer
                 Dim errtext As String = Nothing
                 If Not parser.ReadErrorReply(errcode, errtext) Then
@@ -609,6 +610,7 @@ Public Class ServerDatabase
                 Dim strBuff As String = LCase(cty.countryIso2Code & "/" & jsi.indicatorId)
                 If strBuff Like likeStr Then
                     ' Check for a match on the indicator name
+                    objectId = cty.countryIso2Code & "/" & jsi.indicatorId
                     attr = New Object(4, 1) {}
 
                     ' The array has five rows, but only name, description and freq are filled.
@@ -672,14 +674,15 @@ Public Class ServerDatabase
         ' First check cache
         If mhtURLCache.ContainsKey(url) Then
             Dim cacheStruct As URLCacheStructure = mhtURLCache(url)
-            ' Cached replies are served for up to CACHE_LIVE_TIME_MIN minutes with status 200 and
-            ' no network request. An older entry is removed, so the download below replaces it.
+            ' Cached replies are served for up to CACHE_LIVE_TIME_MIN minutes with the status they
+            ' came with and no network request. An older entry is removed, so the download below
+            ' replaces it.
             If DateDiff(DateInterval.Minute, cacheStruct.CreateTime, Now()) < CACHE_LIVE_TIME_MIN Then
                 ' The cached array itself is handed back, not a copy. A caller that writes into
                 ' content also changes what later cache hits return.
                 content = cacheStruct.Content
-                status = 200
-                Return True
+                status = cacheStruct.Status
+                Return status < HttpStatusCode.BadRequest
             Else
                 ' Need to expire the current URL
                 mhtURLCache.Remove(url)
@@ -768,7 +771,8 @@ Public Class ServerDatabase
             ' Fetch was successful; update cache
             Dim newCacheItem As New URLCacheStructure With {
                 .Content = content,
-                .CreateTime = Now()
+                .CreateTime = Now(),
+                .Status = status
             }
             ' Hashtable.Add throws on a duplicate key. The key is absent here because a fresh
             ' entry returned early and a stale one was removed above. Error replies that were read
@@ -991,7 +995,7 @@ Public Class ServerDatabase
                         Throw New COMException("server returned unexpected content", -2147219387)
                     End If
                 Else
-                    tokenizer.AttachToData(content)
+                    tokenizer.AttachToData(content2)
                     Dim errcode As Integer
                     Dim errtext As String = Nothing
                     If Not parser.ReadErrorReply(errcode, errtext) Then

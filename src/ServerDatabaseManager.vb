@@ -80,7 +80,7 @@ Public Class ServerDatabaseManager
         GetSources(dbList)
 
         ' Column 0 holds the source name and column 2 its id. Column 1 is left empty.
-        Dim ids(dbList.Count, 3) As String
+        Dim ids(dbList.Count - 1, 2) As String
 
         Dim count = 0
         ' Every element must be a WorldBankSourceIfo, because For Each casts each one and throws

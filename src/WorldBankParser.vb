@@ -467,6 +467,7 @@ Class WorldBankParser
                                 sourceIds.Add(sourceInfo)
                             End If
                             sourceCount += 1
+                            foundReference = False
 
                         End If
 
@@ -1308,9 +1309,8 @@ Class WorldBankParser
                     value = CDbl(val)
                 Else
 
-                    ' A null or any other non-numeric token stores 0, so a missing year reaches
-                    ' the observation buffer as 0, not NaN.
-                    value = 0
+                    ' A null or any other non-numeric token is a missing year, stored as NaN.
+                    value = Double.NaN
 
 
                 End If
@@ -1351,10 +1351,10 @@ Class WorldBankParser
         If countryId.Length = 0 Then
             Dim countryInfo As WorldBankCountryInfo
             Dim countryRegionInfo As WorldBankCountryInfo
-            ' Aggregate regions are cached only when their region value is "Aggregates", so a name
-            ' found in cachedCountryRegions sets countryId to that text. If the name is in neither
-            ' table, countryId stays empty and callers skip the element. The country object must
-            ' carry an id field, since a Nothing countryId fails at Length above.
+            ' A name found in either table, a country or an aggregate region, sets countryId to
+            ' that entry's own id. If the name is in neither table, countryId stays empty and
+            ' callers skip the element. The country object must carry an id field, since a Nothing
+            ' countryId fails at Length above.
             countryInfo = CType(cachedCountriesInfo(countryName), WorldBankCountryInfo)
             countryRegionInfo = CType(cachedCountryRegions(countryName), WorldBankCountryInfo)
 
@@ -1362,7 +1362,7 @@ Class WorldBankParser
                 countryId = countryInfo.countryId
 
             ElseIf countryRegionInfo IsNot Nothing Then
-                countryId = countryRegionInfo.countryRegionValue
+                countryId = countryRegionInfo.countryId
             End If
         End If
 
@@ -2034,7 +2034,7 @@ Class WorldBankParser
     End Function
 
     Public Function GetIndicatorByCountry(parentId As Integer, indicatorId As String, countryId As String, locationIndx As Integer) As Boolean
-        Dim seriesObj = cachedSeriesInfo(indicatorId)
+        Dim seriesObj = cachedSeriesInfo(countryId + "/" + indicatorId)
         Dim seriesInfo As New WorldBankSeriesInfo
 
         seriesInfo.indicatorId = countryId + "/" + indicatorId
@@ -2044,11 +2044,11 @@ Class WorldBankParser
         ' gives 200000008.
         startPos = parentId + locationIndx
         seriesInfo.location = startPos
-        ' Lookup and insert use the bare indicatorId, while the stored info carries the
-        ' country/indicator id. An existing entry only has its parent and location updated.
+        ' Lookup and insert use the country/indicator id, so each country gets its own series. An
+        ' existing entry only has its parent and location updated.
         If seriesObj Is Nothing Then
             seriesInfo.parent = parentId
-            cachedSeriesInfo.Add(indicatorId, seriesInfo)
+            cachedSeriesInfo.Add(seriesInfo.indicatorId, seriesInfo)
         Else
 
             If parentId >= 0 Then

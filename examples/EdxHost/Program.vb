@@ -17,7 +17,7 @@ Module Program
             ElseIf args(0) = "ids" Then
                 Dim ids As String(,) = manager.GetDatabaseIds(Nothing, Nothing, Nothing)
                 For row = 0 To ids.GetUpperBound(0)
-                    If ids(row, 0) IsNot Nothing Then Console.WriteLine(ids(row, 0) & vbTab & ids(row, 2))
+                    Console.WriteLine(ids(row, 0) & vbTab & ids(row, 2))
                 Next
             Else
                 db = manager.OpenDb(args(1), OpenCreateMode.OpenExisting, ReadWriteMode.ReadOnlyMode, Nothing, Nothing, Nothing)

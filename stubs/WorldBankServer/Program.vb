@@ -30,7 +30,7 @@ Module Program
         Dim rows As IEnumerable(Of JsonNode) = Nothing
         Select Case route
             Case "sources"
-                rows = Items("sources").Select(Function(s) Obj("id", s("id"), "name", s("name"), "url", ""))
+                rows = Items("sources").Select(Function(s) Obj("id", s("id"), "name", s("name"), "url", "", "dataavailability", "Y"))
             Case "countries"
                 rows = Items("countries")
             Case "topics"

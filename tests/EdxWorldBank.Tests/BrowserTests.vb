@@ -61,6 +61,9 @@ Public Class BrowserTests
     Public Sub BrowsesTheIndicatorsPageByPage()
         Assert.Equal({"Countries", "Indicators", "Regions and Income Levels", "Search", "Topics"}, Texts())
         Assert.Equal({"HideDbWin"}, received)
+        window.Hide()
+        Assert.Equal(900000000, db.GetType().GetField("browserStartupCategory", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(db))
+        window.Show()
         Open("Indicators")
         Assert.Equal(26, Items().Length)
         Assert.Equal("1/2", browser.PageNo.Text)
@@ -83,6 +86,10 @@ Public Class BrowserTests
         Assert.Equal({True, False}, {growth.Checked, population.Checked})
         Assert.Equal(Drawing.Color.Gray, growth.ForeColor)
         Assert.False(browser.ProgressBar1.Visible)
+        browser.PageNext.PerformClick()
+        SelectItem("..")
+        Raise(browser.ChildListView, "OnKeyUp", New KeyEventArgs(Keys.Enter))
+        Assert.Contains("United States", Texts())
     End Sub
 
     <Fact>

@@ -45,8 +45,10 @@ Public Class DatabaseTests
     <Fact>
     Public Sub AnErrorReplyBecomesACOMExceptionWithTheServersMessage()
         Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
-        Dim ex = Assert.Throws(Of COMException)(Sub() db.ReadObject("US/NO.SUCH.INDICATOR", Nothing, attr, vals, ids))
-        Assert.Contains("The provided parameter value is not valid", ex.Message)
+        For Each attempt In {"from the server", "from the URL cache"}
+            Dim ex = Assert.Throws(Of COMException)(Sub() db.ReadObject("US/NO.SUCH.INDICATOR", Nothing, attr, vals, ids))
+            Assert.Contains("The provided parameter value is not valid", ex.Message)
+        Next
     End Sub
 
     <Fact>

@@ -36,7 +36,21 @@ Public Class ParserTests
         Assert.Equal({"freq=A", "name=US/SP.POP.TOTL", "description=Population, total", "start=2019", "end=2021"},
                      Enumerable.Range(0, 5).Select(Function(i) attr(i, 0) & "=" & attr(i, 1)))
         Assert.Equal({"2021", "2020", "2019"}, CType(ids, String()))
-        Assert.Equal({331.5, 0, 328}, CType(vals, Double()))
+        Assert.Equal({331.5, Double.NaN, 328}, CType(vals, Double()))
+    End Sub
+
+    <Fact>
+    Public Sub NamesARowWithNoCountryIdAfterTheAggregateOfItsName()
+        Dim reader As New JsonReader(), parser As New WorldBankParser(reader)
+        reader.AttachToData(Text.Encoding.UTF8.GetBytes("[{""page"":1,""pages"":1,""per_page"":300,""total"":1}," &
+            "[{""id"":""WLD"",""iso2Code"":""1W"",""name"":""World"",""region"":{""id"":""NA"",""value"":""Aggregates""}}]]"))
+        Assert.True(parser.ReadCountriesReply(0, 1))
+        reader.AttachToData(Text.Encoding.UTF8.GetBytes("[{""page"":1,""pages"":1,""per_page"":1,""total"":1},[{""indicator"":{""id"":""SP.POP.TOTL"",""value"":""Population, total""}," &
+            """country"":{""id"":"""",""value"":""World""},""countryiso3code"":"""",""date"":""2021"",""value"":7.9,""unit"":"""",""obs_status"":"""",""decimal"":0}]]"))
+        Assert.True(parser.ReadIndicatorsDataReply())
+        Dim attr As Object = Nothing, vals As Object = Nothing, ids As Object = Nothing
+        parser.ReadSeriesFromCache(attr, vals, ids)
+        Assert.Equal("WLD/SP.POP.TOTL", attr(1, 1))
     End Sub
 
     <Fact>
