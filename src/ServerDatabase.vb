@@ -861,7 +861,7 @@ Public Class ServerDatabase
             ElseIf (categoryId > 200000000 And categoryId < 300000000) Or (categoryId > 800000000 And categoryId < 900000000) Then ' screen for indicators in a specific country
                 ' The category link holds the country code. Indicators are then filtered to that
                 ' country when a source is selected.
-                Me.countryId = Me.GetCategoryLink1(categoryId)
+                Me.countryId = Me.GetCategoryLink(categoryId)
                 ' With no source selected, the topic list is shown instead of indicators.
                 If Me.selectedSource.Length > 0 Then
                     parser.ClearChildSeries(categoryId)
@@ -959,7 +959,7 @@ Public Class ServerDatabase
                 End Try
             ElseIf categoryId > 400000000 And categoryId < 500000000 Then
                 Dim OriginalCategoryId As Integer = categoryId
-                Dim IndicatorId As String = Me.GetCategoryLink1(categoryId)
+                Dim IndicatorId As String = Me.GetCategoryLink(categoryId)
                 ' The category link holds the indicator id. mrnev=1 requests each country's most
                 ' recent non-empty value, and the first request only reads the total.
                 Dim sourceUrl As String = url & "/country/all/indicator/" & IndicatorId & "?mrnev=1&format=json&per_page=1"
@@ -1006,7 +1006,7 @@ Public Class ServerDatabase
                 End If
             ElseIf categoryId > 600000000 And categoryId < 700000000 Then
                 Dim originalCategoryId As Integer = categoryId
-                Dim indicatorId As String = Me.GetCategoryLink1(categoryId)
+                Dim indicatorId As String = Me.GetCategoryLink(categoryId)
 
                 Dim WBSourceId As String = parser.GetSourceId(selectedSource)
                 ' The category link holds the topic id. CInt below throws if it is not numeric.
@@ -1067,19 +1067,19 @@ Public Class ServerDatabase
         Return WorldBankParser.TagGroupLookup(tagGroupId)
     End Function
 
-    Public Sub DownloadCategoryContent1(ByVal categoryId As Integer) Implements CategoryBrowserControl.ICategorySource.DownloadCategoryContent
+    Public Sub DownloadCategoryContent(ByVal categoryId As Integer) Implements CategoryBrowserControl.ICategorySource.DownloadCategoryContent
 
     End Sub
-    Public Sub FlushChildSeries1() Implements CategoryBrowserControl.ICategorySource.FlushChildSeries
+    Public Sub FlushChildSeries() Implements CategoryBrowserControl.ICategorySource.FlushChildSeries
         parser.FlushChildSeries()
     End Sub
     Public Sub SetSourceId(ByVal sourceText As String)
         selectedSource = sourceText
     End Sub
-    Public Function GetCategoryDescription1(ByVal categoryId As Integer, ByRef parentId As Integer) As String Implements CategoryBrowserControl.ICategorySource.GetCategoryDescription
+    Public Function GetCategoryDescription(ByVal categoryId As Integer, ByRef parentId As Integer) As String Implements CategoryBrowserControl.ICategorySource.GetCategoryDescription
         Return parser.GetCategoryDescription(categoryId, parentId)
     End Function
-    Public Function GetCategoryInfo1(ByVal categoryId As Integer, ByVal filterTags() As String, ByVal searchText As String, ByVal sortOrderText As String, ByRef pageNumber As Integer, ByRef parentId As Integer, ByRef description As String, ByRef categoryPath As String, ByRef childIds() As Integer, ByRef childDescriptions() As String, ByRef childSeriesNames() As String, ByRef childSeriesDescriptions() As String, ByRef totalPages As Integer, ByRef childSeriesAvailable() As Boolean, ByVal ownerWindow As CategoryBrowserControl) As Integer Implements CategoryBrowserControl.ICategorySource.GetCategoryInfo
+    Public Function GetCategoryInfo(ByVal categoryId As Integer, ByVal filterTags() As String, ByVal searchText As String, ByVal sortOrderText As String, ByRef pageNumber As Integer, ByRef parentId As Integer, ByRef description As String, ByRef categoryPath As String, ByRef childIds() As Integer, ByRef childDescriptions() As String, ByRef childSeriesNames() As String, ByRef childSeriesDescriptions() As String, ByRef totalPages As Integer, ByRef childSeriesAvailable() As Boolean, ByVal ownerWindow As CategoryBrowserControl) As Integer Implements CategoryBrowserControl.ICategorySource.GetCategoryInfo
         parser.SetOwnerWindow(ownerWindow)
         Dim pageInfo As WordBankPageInfo = Nothing
         ' CacheCategoryInfo may return a different id, for example the root for a negative id. The
@@ -1095,43 +1095,43 @@ Public Class ServerDatabase
         parser.GetCategoryInfo(categoryId, parentId, description, categoryPath, pageNumber, childIds, childDescriptions, childSeriesNames, childSeriesDescriptions, totalPages, childSeriesAvailable)
         Return categoryId
     End Function
-    Public Function GetCategoryLink1(ByVal categoryId As Integer) As String Implements CategoryBrowserControl.ICategorySource.GetCategoryLink
+    Public Function GetCategoryLink(ByVal categoryId As Integer) As String Implements CategoryBrowserControl.ICategorySource.GetCategoryLink
         Return parser.GetCategoryLink(categoryId)
     End Function
-    Public Function GetCategoryTags1(ByVal categoryId As Integer, ByVal activeTags() As String, ByRef tagIds As System.Collections.ArrayList) As Boolean Implements CategoryBrowserControl.ICategorySource.GetCategoryTags
+    Public Function GetCategoryTags(ByVal categoryId As Integer, ByVal activeTags() As String, ByRef tagIds As System.Collections.ArrayList) As Boolean Implements CategoryBrowserControl.ICategorySource.GetCategoryTags
         Return False
     End Function
-    Public Function GetCategoryUpdateInfo1(ByVal categoryId As Integer, ByRef updates() As String) As Boolean Implements CategoryBrowserControl.ICategorySource.GetCategoryUpdateInfo
+    Public Function GetCategoryUpdateInfo(ByVal categoryId As Integer, ByRef updates() As String) As Boolean Implements CategoryBrowserControl.ICategorySource.GetCategoryUpdateInfo
         Return False
     End Function
-    Public Function GetSeriesCategories1(ByVal seriesid As String, ByRef categoryIds As ArrayList) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesCategories
+    Public Function GetSeriesCategories(ByVal seriesid As String, ByRef categoryIds As ArrayList) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesCategories
         Return False
     End Function
-    Public Function GetSeriesRelease1(ByVal seriesid As String, ByRef releaseId As Integer) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesRelease
+    Public Function GetSeriesRelease(ByVal seriesid As String, ByRef releaseId As Integer) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesRelease
         Return False
     End Function
-    Public Function GetSeriesTags1(ByVal seriesId As String, ByRef tagIds As System.Collections.ArrayList) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesTags
+    Public Function GetSeriesTags(ByVal seriesId As String, ByRef tagIds As System.Collections.ArrayList) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesTags
         Return False
     End Function
-    Public Function GetSeriesUpdateInfo1(ByVal seriesId As String, ByRef updates() As String) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesUpdateInfo
+    Public Function GetSeriesUpdateInfo(ByVal seriesId As String, ByRef updates() As String) As Boolean Implements CategoryBrowserControl.ICategorySource.GetSeriesUpdateInfo
         Return False
     End Function
-    Public Function GetTagDescription1(ByVal tagid As String) As String Implements CategoryBrowserControl.ICategorySource.GetTagDescription
+    Public Function GetTagDescription(ByVal tagid As String) As String Implements CategoryBrowserControl.ICategorySource.GetTagDescription
         Return Nothing
     End Function
-    Public Function GetTagGroupContents1(ByVal tagGroupId As String, ByVal itemLimit As Integer, ByRef limitExceeded As Boolean, ByVal requiredItem As String) As String() Implements CategoryBrowserControl.ICategorySource.GetTagGroupContents
+    Public Function GetTagGroupContents(ByVal tagGroupId As String, ByVal itemLimit As Integer, ByRef limitExceeded As Boolean, ByVal requiredItem As String) As String() Implements CategoryBrowserControl.ICategorySource.GetTagGroupContents
         Return Nothing
     End Function
-    Public Function GetTagGroupId1(ByVal tagid As String) As String Implements CategoryBrowserControl.ICategorySource.GetTagGroupId
+    Public Function GetTagGroupId(ByVal tagid As String) As String Implements CategoryBrowserControl.ICategorySource.GetTagGroupId
         Return Nothing
     End Function
-    Public Function GetTagGroupIds1(ByVal forAddFilter As Boolean) As String() Implements CategoryBrowserControl.ICategorySource.GetTagGroupIds
+    Public Function GetTagGroupIds(ByVal forAddFilter As Boolean) As String() Implements CategoryBrowserControl.ICategorySource.GetTagGroupIds
         Return New String() {}
     End Function
-    Public Function GetTagSiblings1(ByVal tagId As String, ByRef tagGroupId As String, ByVal itemLimit As Integer, ByRef limitExceeded As Boolean, ByVal requiredItem As String) As String() Implements CategoryBrowserControl.ICategorySource.GetTagSiblings
+    Public Function GetTagSiblings(ByVal tagId As String, ByRef tagGroupId As String, ByVal itemLimit As Integer, ByRef limitExceeded As Boolean, ByVal requiredItem As String) As String() Implements CategoryBrowserControl.ICategorySource.GetTagSiblings
         Return Nothing
     End Function
-    Public Function GetTagGroupLabel1(ByVal tagGroupId As String) As String Implements CategoryBrowserControl.ICategorySource.GetTagGroupLabel
+    Public Function GetTagGroupLabel(ByVal tagGroupId As String) As String Implements CategoryBrowserControl.ICategorySource.GetTagGroupLabel
         Dim info As WorldBankTagGroupInfo = GetWorldBankGroupInfo(tagGroupId)
         If Not info Is Nothing Then
             Return info.tagGroupDescription
@@ -1142,21 +1142,21 @@ Public Class ServerDatabase
     Public Function GetWorldBankGroupInfo1(ByVal tagGroupId As String) As WorldBankTagGroupInfo
         Return WorldBankParser.TagGroupLookup(tagGroupId)
     End Function
-    Public Sub PrepareJump1(ByVal categoryId As Integer) Implements CategoryBrowserControl.ICategorySource.PrepareJump
+    Public Sub PrepareJump(ByVal categoryId As Integer) Implements CategoryBrowserControl.ICategorySource.PrepareJump
     End Sub
-    Public Sub SaveRealtime1(ByVal realtime As DateTime) Implements CategoryBrowserControl.ICategorySource.SaveRealtime
+    Public Sub SaveRealtime(ByVal realtime As DateTime) Implements CategoryBrowserControl.ICategorySource.SaveRealtime
     End Sub
-    Public Sub SaveStartupCategory1(ByVal categoryId As Integer) Implements CategoryBrowserControl.ICategorySource.SaveStartupCategory
+    Public Sub SaveStartupCategory(ByVal categoryId As Integer) Implements CategoryBrowserControl.ICategorySource.SaveStartupCategory
         browserStartupCategory = categoryId
     End Sub
-    Public Sub SetPageButtonEnabled1(ByVal iNext As Integer, ByVal iPrevious As Integer) Implements CategoryBrowserControl.ICategorySource.SetPageButtonEnabled
+    Public Sub SetPageButtonEnabled(ByVal iNext As Integer, ByVal iPrevious As Integer) Implements CategoryBrowserControl.ICategorySource.SetPageButtonEnabled
     End Sub
-    Public Sub SaveSearchText1(ByVal searchText As String) Implements CategoryBrowserControl.ICategorySource.SaveSearchText
+    Public Sub SaveSearchText(ByVal searchText As String) Implements CategoryBrowserControl.ICategorySource.SaveSearchText
         seriesSearchText = Trim(searchText)
     End Sub
     ' This procedure accepts a list of series IDs and translates them into a list of frequency-qualified ones.
     ' These series IDs are then used to build the enumerator over the selected series.
-    Public Sub PrepareBrowserSelection1(ByVal selectedIds() As String, Optional suffix() As String = Nothing) Implements CategoryBrowserControl.ICategorySource.PrepareBrowserSelection
+    Public Sub PrepareBrowserSelection(ByVal selectedIds() As String, Optional suffix() As String = Nothing) Implements CategoryBrowserControl.ICategorySource.PrepareBrowserSelection
         Dim iFreqQualSeriesCounter As Integer = 0 'Integer to be used when incrementing through the size of our freqQualifiedSeriesArray
         ' The array starts with one slot per selected id. The first match resizes it to the number
         ' of matches found, so with no match at all it keeps its original length with every
@@ -1198,7 +1198,7 @@ Public Class ServerDatabase
         selectedIds = freqQualifiedSeriesArray
         Me.searchEnumerator = Me.parser.GetSelectedSeriesEnumerator(selectedIds)
     End Sub
-    Public Sub SetPageNumber1(ByVal categoryId As Integer, ByVal pageNo As Integer) Implements CategoryBrowserControl.ICategorySource.SetPageNumber
+    Public Sub SetPageNumber(ByVal categoryId As Integer, ByVal pageNo As Integer) Implements CategoryBrowserControl.ICategorySource.SetPageNumber
         pageNumber = pageNo
         ' State 0 satisfies the reload test in CacheCategoryInfo, so the next request for this
         ' category fetches again.

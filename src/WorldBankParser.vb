@@ -1680,7 +1680,7 @@ Class WorldBankParser
         Return True
     End Function
 
-    Public Sub ShowProgressBar0(vsText As String, viTotal As Integer)
+    Public Sub ShowProgressWindow(vsText As String, viTotal As Integer)
 
         If mfrmProgressBar Is Nothing Then
             mfrmProgressBar = New frmProgressBar
@@ -1729,7 +1729,7 @@ Class WorldBankParser
         End With
         Application.DoEvents()
     End Sub
-    Public Sub IncrementProgressBar0()
+    Public Sub IncrementProgressWindow()
         If mfrmProgressBar IsNot Nothing Then
             mfrmProgressBar.ProgressBar1.Increment(1)
 
@@ -1743,7 +1743,7 @@ Class WorldBankParser
             Application.DoEvents()
         End With
     End Sub
-    Public Sub HideProgressBar0()
+    Public Sub HideProgressWindow()
         If mfrmProgressBar IsNot Nothing Then
             mfrmProgressBar.Hide()
             Application.DoEvents()
