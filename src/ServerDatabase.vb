@@ -1139,9 +1139,6 @@ Public Class ServerDatabase
             Return Nothing
         End If
     End Function
-    Public Function GetWorldBankGroupInfo1(ByVal tagGroupId As String) As WorldBankTagGroupInfo
-        Return WorldBankParser.TagGroupLookup(tagGroupId)
-    End Function
     Public Sub PrepareJump(ByVal categoryId As Integer) Implements CategoryBrowserControl.ICategorySource.PrepareJump
     End Sub
     Public Sub SaveRealtime(ByVal realtime As DateTime) Implements CategoryBrowserControl.ICategorySource.SaveRealtime
