@@ -19,7 +19,7 @@ Module Module1
 
         Dim tokenizer As New JsonReader()
         tokenizer.AttachToData(content)
-        Dim pageInfo As WordBankPageInfo = Nothing
+        Dim pageInfo As WorldBankPageInfo = Nothing
         Dim available As Boolean = New WorldBankParser(tokenizer).ReadHeaderInfo(pageInfo) AndAlso pageInfo IsNot Nothing AndAlso pageInfo.total > 0
         tokenizer.Detach()
         Return available

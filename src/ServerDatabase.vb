@@ -28,7 +28,7 @@ Public Class ServerDatabase
 
     Private pageNumber As Integer = 1
     Private countryId As String = Nothing
-    Private counryInfo As WorldBankCountryInfo = Nothing
+    Private countryInfo As WorldBankCountryInfo = Nothing
     Friend Shared wbp As WorldBankParser
 
     ' Our URL cache will allow us to avoid multiple fetches of the same URL during processing
@@ -107,7 +107,7 @@ Public Class ServerDatabase
     Public Sub ReadObject(ByVal objectId As String, ByVal destFreqInfo As String, ByRef attr As Object, ByRef vals As Object, ByRef ids As Object) Implements EViewsEdx.IDatabase.ReadObject
         Dim baseUrl As String = "https://" & serverUrl
         Dim strFreq As String = Nothing
-        Dim Pi As WordBankPageInfo = Nothing
+        Dim Pi As WorldBankPageInfo = Nothing
         Dim initialObjectId As String = objectId
         Dim s As String = "?"
         Dim i As Integer
@@ -262,7 +262,7 @@ Public Class ServerDatabase
     Public Sub ReadAllIndicators()
         Dim baseUrl As String = "https://" & serverUrl
         Dim strFreq As String = Nothing
-        Dim Pi As WordBankPageInfo = Nothing
+        Dim Pi As WorldBankPageInfo = Nothing
         Dim url As String
         Dim f = "format=json"
 
@@ -368,7 +368,7 @@ Public Class ServerDatabase
     Private Sub ReadObjectAttributesCore(ByRef objectId As String, ByVal destFreqInfo As String, ByRef attr As Object, ByRef realtime As DateTime)
         Dim s As String = "?"
         Dim url As String = "https://" & serverUrl
-        Dim Pi As WordBankPageInfo = Nothing
+        Dim Pi As WorldBankPageInfo = Nothing
 
         Dim i As Integer = objectId.LastIndexOf("/")
         ' The frequency test runs on the full id before the prefix is stripped. A "?frequency"
@@ -792,7 +792,7 @@ Public Class ServerDatabase
     ' If a category is not loaded then parse it into the the WBParser
     ' Returns the actual category ID being used. This may differ from the requested category ID depending
     ' on what is loaded. Notably, a negative category ID selects the top-level category.
-    Public Function CacheCategoryInfo(ByVal categoryId As Integer, ByVal pageNumber As Integer, ByVal filterTags() As String, ByVal searchText As String, ByVal sortOrderText As String, ByRef wordBankPageInfo As WordBankPageInfo) As Integer
+    Public Function CacheCategoryInfo(ByVal categoryId As Integer, ByVal pageNumber As Integer, ByVal filterTags() As String, ByVal searchText As String, ByVal sortOrderText As String, ByRef worldBankPageInfo As WorldBankPageInfo) As Integer
         Dim catstate As Integer
         catstate = parser.GetCategoryState(categoryId)
         ' The listed ids and ranges are reloaded on every call. Other categories are reloaded only
@@ -816,7 +816,7 @@ Public Class ServerDatabase
                 Try
                     If FetchUrl(sourceUrl, content, code, True) Then
                         tokenizer.AttachToData(content)
-                        If Not parser.ReadIndicatorsReply(categoryId, WBSourceId, sourceUrl, 0, wordBankPageInfo, False, Nothing, False, True) Then
+                        If Not parser.ReadIndicatorsReply(categoryId, WBSourceId, sourceUrl, 0, worldBankPageInfo, False, Nothing, False, True) Then
                             Throw New COMException("server returned unexpected content", -2147219387)
                         End If
                     Else
@@ -872,7 +872,7 @@ Public Class ServerDatabase
                     Try
                         If FetchUrl(sourceUrl, content, code, True) Then
                             tokenizer.AttachToData(content)
-                            If Not parser.ReadIndicatorsReply(categoryId, parser.GetSourceId(selectedSource), sourceUrl, 0, wordBankPageInfo, True, countryId, False, False) Then
+                            If Not parser.ReadIndicatorsReply(categoryId, parser.GetSourceId(selectedSource), sourceUrl, 0, worldBankPageInfo, True, countryId, False, False) Then
                                 Throw New COMException("server returned unexpected content", -2147219387)
                             End If
                         Else
@@ -919,7 +919,7 @@ Public Class ServerDatabase
                 ' Search is attached under category 500000000. Unless that category reports a
                 ' state of 0 or more, the root tree is built first.
                 If Not parser.GetCategoryState(500000000) >= 0 Then
-                    CacheCategoryInfo(900000000, pageNumber, Nothing, Nothing, Nothing, wordBankPageInfo)
+                    CacheCategoryInfo(900000000, pageNumber, Nothing, Nothing, Nothing, worldBankPageInfo)
                 End If
                 parser.AddCategory(categoryId, "Search", 500000000)
                 Dim strSearchText As String = Nothing
@@ -941,7 +941,7 @@ Public Class ServerDatabase
                 Try
                     If FetchUrl(sourceUrl, content, code, True) Then
                         tokenizer.AttachToData(content)
-                        If Not parser.ReadIndicatorsReply(categoryId, parser.GetSourceId(selectedSource), sourceUrl, 0, wordBankPageInfo, False, Nothing, True, False) Then
+                        If Not parser.ReadIndicatorsReply(categoryId, parser.GetSourceId(selectedSource), sourceUrl, 0, worldBankPageInfo, False, Nothing, True, False) Then
                             Throw New COMException("server returned unexpected content", -2147219387)
                         End If
                     Else
@@ -968,7 +968,7 @@ Public Class ServerDatabase
                 Try
                     If FetchUrl(sourceUrl, content, code, True) Then
                         tokenizer.AttachToData(content)
-                        If Not parser.ReadHeaderInfo(wordBankPageInfo) Then
+                        If Not parser.ReadHeaderInfo(worldBankPageInfo) Then
                             Throw New COMException("server returned unexpected content", -2147219387)
                         End If
                     Else
@@ -986,12 +986,12 @@ Public Class ServerDatabase
                 End Try
                 ' Every country is fetched on one page. For example, a total of 266 gives
                 ' per_page=266.
-                sourceUrl = url & "/country/all/indicator/" & IndicatorId & "?mrnev=1&format=json&per_page=" & wordBankPageInfo.total
+                sourceUrl = url & "/country/all/indicator/" & IndicatorId & "?mrnev=1&format=json&per_page=" & worldBankPageInfo.total
                 Dim content2() As Byte = Nothing
                 If FetchUrl(sourceUrl, content2, code, True) Then
                     tokenizer.AttachToData(content2)
                     Dim jsis As New ArrayList
-                    If Not parser.ReadIndicatorsDataReply(categoryId, wordBankPageInfo, jsis) Then
+                    If Not parser.ReadIndicatorsDataReply(categoryId, worldBankPageInfo, jsis) Then
                         Throw New COMException("server returned unexpected content", -2147219387)
                     End If
                 Else
@@ -1016,7 +1016,7 @@ Public Class ServerDatabase
                 Try
                     If FetchUrl(sourceUrl, content, code, True) Then
                         tokenizer.AttachToData(content)
-                        If Not parser.ReadIndicatorsReply(categoryId, WBSourceId, sourceUrl, CInt(indicatorId), wordBankPageInfo, False, Me.countryId, False, False) Then
+                        If Not parser.ReadIndicatorsReply(categoryId, WBSourceId, sourceUrl, CInt(indicatorId), worldBankPageInfo, False, Me.countryId, False, False) Then
                             Throw New COMException("server returned unexpected content", -2147219387)
                         End If
                     Else
@@ -1081,7 +1081,7 @@ Public Class ServerDatabase
     End Function
     Public Function GetCategoryInfo(ByVal categoryId As Integer, ByVal filterTags() As String, ByVal searchText As String, ByVal sortOrderText As String, ByRef pageNumber As Integer, ByRef parentId As Integer, ByRef description As String, ByRef categoryPath As String, ByRef childIds() As Integer, ByRef childDescriptions() As String, ByRef childSeriesNames() As String, ByRef childSeriesDescriptions() As String, ByRef totalPages As Integer, ByRef childSeriesAvailable() As Boolean, ByVal ownerWindow As CategoryBrowserControl) As Integer Implements CategoryBrowserControl.ICategorySource.GetCategoryInfo
         parser.SetOwnerWindow(ownerWindow)
-        Dim pageInfo As WordBankPageInfo = Nothing
+        Dim pageInfo As WorldBankPageInfo = Nothing
         ' CacheCategoryInfo may return a different id, for example the root for a negative id. The
         ' rest of the method uses the returned id.
         categoryId = CacheCategoryInfo(categoryId, pageNumber, filterTags, searchText, sortOrderText, pageInfo)

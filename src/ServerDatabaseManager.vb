@@ -83,9 +83,9 @@ Public Class ServerDatabaseManager
         Dim ids(dbList.Count - 1, 2) As String
 
         Dim count = 0
-        ' Every element must be a WorldBankSourceIfo, because For Each casts each one and throws
+        ' Every element must be a WorldBankSourceInfo, because For Each casts each one and throws
         ' on any other type.
-        For Each row As WorldBankSourceIfo In dbList
+        For Each row As WorldBankSourceInfo In dbList
             ids(count, 0) = row.sourceName
             ids(count, 1) = Nothing
             ids(count, 2) = row.sourceId
@@ -95,7 +95,7 @@ Public Class ServerDatabaseManager
     End Function
 
     ''' <summary>
-    ''' Adds the server's sources to dbList as WorldBankSourceIfo items.
+    ''' Adds the server's sources to dbList as WorldBankSourceInfo items.
     ''' </summary>
     Private Sub GetSources(ByRef dbList As ArrayList)
         Dim db As New ServerDatabase("", defaultServerUrl, Nothing, Nothing)

@@ -225,7 +225,7 @@ Class WorldBankParser
     Public Function GetSourceId(sourceText As String) As String
         ' sourceText must be a name already cached by ReadSourcesReply. An unknown name leaves
         ' sourceInfo Nothing, and the next line throws.
-        Dim sourceInfo As WorldBankSourceIfo = CType(cachedSourcesInfo(sourceText), WorldBankSourceIfo)
+        Dim sourceInfo As WorldBankSourceInfo = CType(cachedSourcesInfo(sourceText), WorldBankSourceInfo)
 
         Return sourceInfo.sourceId
     End Function
@@ -454,11 +454,11 @@ Class WorldBankParser
                         ' before url in the object. The name is the cache key and must not be
                         ' Nothing.
                         If foundReference = True Then
-                            Dim sourceInfo As WorldBankSourceIfo
-                            sourceInfo = CType(cachedSourcesInfo(indicatorName), WorldBankSourceIfo)
+                            Dim sourceInfo As WorldBankSourceInfo
+                            sourceInfo = CType(cachedSourcesInfo(indicatorName), WorldBankSourceInfo)
 
                             If sourceInfo Is Nothing Then
-                                sourceInfo = New WorldBankSourceIfo()
+                                sourceInfo = New WorldBankSourceInfo()
                                 sourceInfo.sourceId = CStr(subjectId)
                                 sourceInfo.sourceName = indicatorName
                                 cachedSourcesInfo.Add(indicatorName, sourceInfo)
@@ -489,7 +489,7 @@ Class WorldBankParser
     ' [ 	{ "page": "1", "pages": "1", "per_page": "x", "total": xxx, "lastupdated": "date" }, 
     ' or 	{ "page": 78, "pages": 79, "per_page": 50, "total": 3923 } 
     ' or 	{ "message": [ {
-    Public Function ReadHeaderInfo(ByRef wordBankPageInfo As WordBankPageInfo)
+    Public Function ReadHeaderInfo(ByRef worldBankPageInfo As WorldBankPageInfo)
         ' Reads the opening "[" and the header object of a paged reply. On True, the last token
         ' read is whatever follows the header, normally the data array's "[" or null, so the
         ' caller continues from there. An empty "[]" returns True and leaves the page info
@@ -523,14 +523,14 @@ Class WorldBankParser
             If t = JsonTokenType.JSON_ARRAY_BEGIN Then
                 Exit Do
             End If
-            wordBankPageInfo = New WordBankPageInfo()
-            If Not ReadPageInfo(wordBankPageInfo) Then
+            worldBankPageInfo = New WorldBankPageInfo()
+            If Not ReadPageInfo(worldBankPageInfo) Then
                 Return False
             End If
         Loop
         Return True
     End Function
-    Public Function ReadPageInfo(pageInfo As WordBankPageInfo)
+    Public Function ReadPageInfo(pageInfo As WorldBankPageInfo)
         ' The header's opening brace is already consumed, and reading stops at its closing brace.
         ' It also stops without error at "[", "]" or null. page, pages and total must be JSON
         ' numbers or the read fails, and page is kept as a Double.
@@ -742,19 +742,19 @@ Class WorldBankParser
                 End If
 
 
-                Dim wordBankPageInfo As New WordBankPageInfo
-                If Not ReadPageInfo(wordBankPageInfo) Then
+                Dim worldBankPageInfo As New WorldBankPageInfo
+                If Not ReadPageInfo(worldBankPageInfo) Then
                     Return False
                 End If
                 ' Page information always goes to category 200000000, whatever parentId is.
                 ' SetCategoryPageInformation does nothing if that category is not cached.
-                SetCategoryPageInformation(200000000, wordBankPageInfo)
+                SetCategoryPageInformation(200000000, worldBankPageInfo)
                 ReadToken()
                 If t = JsonTokenType.JSON_ARRAY_END Then
                     ' only the header information was returned, no data
                     Exit Do
                 End If
-                ReadCountriesArray(parentId, wordBankPageInfo)
+                ReadCountriesArray(parentId, worldBankPageInfo)
 
             Loop
 
@@ -798,11 +798,11 @@ Class WorldBankParser
         End If
         Return True
     End Function
-    Public Function ReadCountriesArray(parentId As Integer, wordBankPageInfo As WordBankPageInfo) As Boolean
+    Public Function ReadCountriesArray(parentId As Integer, worldBankPageInfo As WorldBankPageInfo) As Boolean
         If t <> JsonTokenType.JSON_ARRAY_BEGIN Then
             Return False
         End If
-        Dim categotyNo As Integer = 0
+        Dim categoryNo As Integer = 0
         Do
             ReadToken()
 
@@ -848,8 +848,8 @@ Class WorldBankParser
                 If StrComp(countryInfo.countryRegionId, "NA", CompareMethod.Text) <> 0 Then
                     ' Numbering restarts at 1 for each array read, so ids from 200000001 upward
                     ' are unique only when all countries arrive on one page.
-                    categotyNo += 1
-                    catId = parentId + categotyNo
+                    categoryNo += 1
+                    catId = parentId + categoryNo
 
                     Dim categoryInfo As WorldBankCategoryInfo
                     categoryInfo = CType(cachedCategoryInfo(catId), WorldBankCategoryInfo)
@@ -914,9 +914,9 @@ Class WorldBankParser
                     Exit Do
                 End If
 
-                Dim wordBankPageInfo As New WordBankPageInfo
+                Dim worldBankPageInfo As New WorldBankPageInfo
 
-                If Not ReadPageInfo(wordBankPageInfo) Then
+                If Not ReadPageInfo(worldBankPageInfo) Then
                     Return False
                 End If
 
@@ -932,7 +932,7 @@ Class WorldBankParser
                     Exit Do
                 End If
 
-                wordBankPageInfo.pages = 1
+                worldBankPageInfo.pages = 1
 
                 ReadIndicatorsDataArray()
             Loop
@@ -1038,7 +1038,7 @@ Class WorldBankParser
         Return True
     End Function
 
-    Public Function ReadIndicatorsDataReply(parentId As Integer, wordBankPageInfo As WordBankPageInfo, ByRef countriesList As ArrayList)
+    Public Function ReadIndicatorsDataReply(parentId As Integer, worldBankPageInfo As WorldBankPageInfo, ByRef countriesList As ArrayList)
         ReadToken()
 
         Do
@@ -1068,7 +1068,7 @@ Class WorldBankParser
 
 
                 ' ReadPageInfo fills the caller's page info object directly.
-                If Not ReadPageInfo(wordBankPageInfo) Then
+                If Not ReadPageInfo(worldBankPageInfo) Then
                     Return False
                 End If
 
@@ -1081,14 +1081,14 @@ Class WorldBankParser
 
                 ' The category always records one page, whatever the header says: a header with
                 ' pages 5 still stores pageCount 1. pageNumber is taken from the header.
-                wordBankPageInfo.pages = 1
+                worldBankPageInfo.pages = 1
 
                 ' The parent category must already be cached. A missing one leaves catInfo
                 ' Nothing, and the next line throws.
                 Dim catInfo As WorldBankCategoryInfo = cachedCategoryInfo(parentId)
-                catInfo.origPageNumber = CInt(wordBankPageInfo.pageNumber)
-                SetCategoryPageInformation(parentId, wordBankPageInfo)
-                ReadIndicatorsDataArray(parentId, wordBankPageInfo, countriesList)
+                catInfo.origPageNumber = CInt(worldBankPageInfo.pageNumber)
+                SetCategoryPageInformation(parentId, worldBankPageInfo)
+                ReadIndicatorsDataArray(parentId, worldBankPageInfo, countriesList)
             Loop
 
         Loop
@@ -1096,7 +1096,7 @@ Class WorldBankParser
         Return True
     End Function
     ' note: some data values are in Strings, e.g. value = "31,836.03836" other values will have comma seperated strings for ':'
-    Public Function ReadIndicatorsDataArray(parentId As Integer, wordBankPageInfo As WordBankPageInfo, ByRef countriesList As ArrayList) As Boolean
+    Public Function ReadIndicatorsDataArray(parentId As Integer, worldBankPageInfo As WorldBankPageInfo, ByRef countriesList As ArrayList) As Boolean
 
         If t <> JsonTokenType.JSON_ARRAY_BEGIN Then
             Return False
@@ -1438,9 +1438,9 @@ Class WorldBankParser
                     Exit Do
                 End If
 
-                Dim wordBankPageInfo As New WordBankPageInfo
+                Dim worldBankPageInfo As New WorldBankPageInfo
 
-                If Not ReadPageInfo(wordBankPageInfo) Then
+                If Not ReadPageInfo(worldBankPageInfo) Then
                     Return False
                 End If
                 If (t = JsonTokenType.JSON_ARRAY_END) Then
@@ -1546,7 +1546,7 @@ Class WorldBankParser
     '       	"unit": "", "obs_status": "", "decimal": "0" },
 
 
-    Public Function ReadIndicatorsReply(parentId As Integer, srcId As Integer, vsURL As String, Optional topicId As Integer = Nothing, Optional ByRef wordBankPageInfo As WordBankPageInfo = Nothing,
+    Public Function ReadIndicatorsReply(parentId As Integer, srcId As Integer, vsURL As String, Optional topicId As Integer = Nothing, Optional ByRef worldBankPageInfo As WorldBankPageInfo = Nothing,
                                         Optional showAllCountries As Boolean = True, Optional countryId As String = Nothing,
     Optional showTopicsBySource As Boolean = False, Optional showIndicatorsOnly As Boolean = False) As Boolean
 
@@ -1581,11 +1581,11 @@ Class WorldBankParser
                 If t = JsonTokenType.JSON_ARRAY_BEGIN Then
                     Exit Do
                 End If
-                wordBankPageInfo = New WordBankPageInfo
-                If Not ReadPageInfo(wordBankPageInfo) Then
+                worldBankPageInfo = New WorldBankPageInfo
+                If Not ReadPageInfo(worldBankPageInfo) Then
                     Return False
                 End If
-                SetCategoryPageInformation(parentId, wordBankPageInfo)
+                SetCategoryPageInformation(parentId, worldBankPageInfo)
 
                 If (t = JsonTokenType.JSON_ARRAY_END) Then
 
@@ -1594,7 +1594,7 @@ Class WorldBankParser
 
                 ReadToken()
 
-                ReadIndicatorsArray(parentId, srcId, vsURL, wordBankPageInfo, topicId, uniqueIndicators, showAllCountries, countryId, showTopicsBySource, showIndicatorsOnly, topics)
+                ReadIndicatorsArray(parentId, srcId, vsURL, worldBankPageInfo, topicId, uniqueIndicators, showAllCountries, countryId, showTopicsBySource, showIndicatorsOnly, topics)
             Loop
         Loop
         If showTopicsBySource And topics.Count > 0 Then
@@ -1618,8 +1618,8 @@ Class WorldBankParser
 
                 categoryInfo = cachedCategoryInfo(topicCategoryId)
                 If (categoryInfo Is Nothing) Then
-                    ' wordBankPageInfo holds the header of the last page read.
-                    categoryInfo = New WorldBankCategoryInfo(wordBankPageInfo.pageNumber, wordBankPageInfo.pages, vsURL)
+                    ' worldBankPageInfo holds the header of the last page read.
+                    categoryInfo = New WorldBankCategoryInfo(worldBankPageInfo.pageNumber, worldBankPageInfo.pages, vsURL)
                     categoryInfo.description = topicinfo.topicName
                     categoryInfo.parent = parentId
                     categoryInfo.link = topicinfo.topicId
@@ -1648,7 +1648,7 @@ Class WorldBankParser
                 Dim indicatorInfo As WorldBankIndicatorsInfo = o.Value
                 indicatorNo += 1
                 Dim categoryId As Integer =
-                400000000 + srcId * 1000000 + 0 * 10000 + wordBankPageInfo.pageNumber * 100 + indicatorNo
+                400000000 + srcId * 1000000 + 0 * 10000 + worldBankPageInfo.pageNumber * 100 + indicatorNo
 
                 ' Example: source 2, page 3 and the 5th indicator give 402000305. The page field
                 ' is only two digits wide, so page 1 with indicatorNo 105 gives the same id as
@@ -1657,7 +1657,7 @@ Class WorldBankParser
                 categoryInfo = cachedCategoryInfo(categoryId)
 
                 If categoryInfo Is Nothing Then
-                    categoryInfo = New WorldBankCategoryInfo(wordBankPageInfo.pageNumber, wordBankPageInfo.pages, vsURL)
+                    categoryInfo = New WorldBankCategoryInfo(worldBankPageInfo.pageNumber, worldBankPageInfo.pages, vsURL)
 
                     categoryInfo.link = indicatorInfo.indicatorId
                     categoryInfo.description = indicatorInfo.indicatorName & "(" & indicatorInfo.indicatorId & ")"
@@ -1766,7 +1766,7 @@ Class WorldBankParser
 
     ' start of in indicator array,  which 'data' contains country nam,eexpand as needed
     ' at the start of tha array, 
-    Public Function ReadIndicatorsArray(parentId As Integer, srcId As Integer, vsURL As String, ByRef wordBankPageInfo As WordBankPageInfo, Optional topicId As Integer = Nothing,
+    Public Function ReadIndicatorsArray(parentId As Integer, srcId As Integer, vsURL As String, ByRef worldBankPageInfo As WorldBankPageInfo, Optional topicId As Integer = Nothing,
                                         Optional ByRef indicatorsInfo As Hashtable = Nothing, Optional showAllCountries As Boolean = True,
     Optional countryId As String = Nothing, Optional showTopicsBySource As Boolean = False, Optional showIndicatorsOnly As Boolean = False, Optional ByRef topics As Hashtable = Nothing) As Boolean
         If t <> JsonTokenType.JSON_ARRAY_BEGIN Then
@@ -1775,9 +1775,9 @@ Class WorldBankParser
         Dim indicatorNo As Integer = 0
         ' Example: pageNumber 2 and perPage 50 give count 100 and startIndx 51. With total 80,
         ' count drops to 80 and totalRecords is 30, which becomes the progress bar maximum.
-        Dim count As Integer = wordBankPageInfo.pageNumber * wordBankPageInfo.perPage
-        Dim startIndx As Integer = count - (wordBankPageInfo.perPage - 1)
-        If count > wordBankPageInfo.total Then count = wordBankPageInfo.total
+        Dim count As Integer = worldBankPageInfo.pageNumber * worldBankPageInfo.perPage
+        Dim startIndx As Integer = count - (worldBankPageInfo.perPage - 1)
+        If count > worldBankPageInfo.total Then count = worldBankPageInfo.total
         Dim totalRecords As Integer = count - startIndx + 1
         Dim foundProgressBar As Boolean = False
         Dim cnt As Integer = 0
@@ -1818,7 +1818,7 @@ Class WorldBankParser
                         Dim categoryId As Integer =
                     400000000 + srcId * 1000000 +
                         topicId * 10000 +
-                        wordBankPageInfo.pageNumber * 100 + indicatorNo
+                        worldBankPageInfo.pageNumber * 100 + indicatorNo
 
                         ' The id packs its fields in decimal. Source 2, topic 3, page 1 and the
                         ' 4th indicator give 402030104. indicatorNo counts every indicator on the
@@ -1827,7 +1827,7 @@ Class WorldBankParser
                         Dim categoryInfo As WorldBankCategoryInfo
                         categoryInfo = cachedCategoryInfo(categoryId)
                         If (categoryInfo Is Nothing) Then
-                            categoryInfo = New WorldBankCategoryInfo(wordBankPageInfo.pageNumber, wordBankPageInfo.pages, vsURL)
+                            categoryInfo = New WorldBankCategoryInfo(worldBankPageInfo.pageNumber, worldBankPageInfo.pages, vsURL)
                             categoryInfo.link = indicatorInfo.indicatorId
                             categoryInfo.description = indicatorInfo.indicatorName & "(" & indicatorInfo.indicatorId & ")"
                             categoryInfo.parent = parentId
@@ -1939,9 +1939,9 @@ Class WorldBankParser
                     Exit Do
                 End If
 
-                Dim wordBankPageInfo As New WordBankPageInfo
+                Dim worldBankPageInfo As New WorldBankPageInfo
 
-                If Not ReadPageInfo(wordBankPageInfo) Then
+                If Not ReadPageInfo(worldBankPageInfo) Then
                     Return False
                 End If
 
@@ -1951,7 +1951,7 @@ Class WorldBankParser
                     Exit Do
                 End If
 
-                wordBankPageInfo.pages = 1
+                worldBankPageInfo.pages = 1
 
                 ReadAllIndicatorsArray()
             Loop
@@ -2251,8 +2251,8 @@ Class WorldBankParser
             If t <> JsonTokenType.JSON_OBJECT_BEGIN Then
                 Return False
             End If
-            Dim wordBankPageInfo As New WordBankPageInfo
-            If Not ReadPageInfo(wordBankPageInfo) Then
+            Dim worldBankPageInfo As New WorldBankPageInfo
+            If Not ReadPageInfo(worldBankPageInfo) Then
                 Return False
             End If
             'point at beginning of array of indicators
@@ -2261,13 +2261,13 @@ Class WorldBankParser
 
                 Return False
             End If
-            ReadSearchIndicatorArray(parentId, wordBankPageInfo)
+            ReadSearchIndicatorArray(parentId, worldBankPageInfo)
         Loop
         Return True
 
     End Function
 
-    Public Function ReadSearchIndicatorArray(parentId As Integer, wordBankPageInfo As WordBankPageInfo) As Boolean
+    Public Function ReadSearchIndicatorArray(parentId As Integer, worldBankPageInfo As WorldBankPageInfo) As Boolean
         If t <> JsonTokenType.JSON_OBJECT_BEGIN Then
             Return False
         End If
@@ -2692,7 +2692,7 @@ Class WorldBankParser
         Return idAtRoot
     End Function
 
-    Public Function SetCategoryPageInformation(categoryId As Integer, pageInfo As WordBankPageInfo) As Boolean
+    Public Function SetCategoryPageInformation(categoryId As Integer, pageInfo As WorldBankPageInfo) As Boolean
         ' Returns False and changes nothing when the id is not cached.
         Dim categoryInfo As WorldBankCategoryInfo = cachedCategoryInfo(categoryId)
         If categoryInfo IsNot Nothing Then
@@ -2705,7 +2705,7 @@ Class WorldBankParser
         Return True
     End Function
 
-    Public Function GetGategoryPageNo(categoryId As Integer) As Integer
+    Public Function GetCategoryPageNo(categoryId As Integer) As Integer
         ' Unknown categories report page 1 of 1.
         Dim categoryInfo As WorldBankCategoryInfo = cachedCategoryInfo(categoryId)
         If categoryInfo IsNot Nothing Then
@@ -2713,7 +2713,7 @@ Class WorldBankParser
         End If
         Return 1
     End Function
-    Public Function GetGategoryPageCount(categoryId As Integer) As Integer
+    Public Function GetCategoryPageCount(categoryId As Integer) As Integer
         Dim categoryInfo As WorldBankCategoryInfo = cachedCategoryInfo(categoryId)
         If categoryInfo IsNot Nothing Then
             Return categoryInfo.pageCount

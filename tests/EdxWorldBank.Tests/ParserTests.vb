@@ -13,13 +13,13 @@ Public Class ParserTests
             "[{""id"":""2"",""name"":""World Development Indicators"",""url"":""""},{""id"":""11"",""name"":""Africa Development Indicators"",""url"":""""}]]")
         Dim sources As New ArrayList
         Assert.True(parser.ReadSourcesReply(0, sources))
-        Assert.Equal({"2", "11"}, sources.Cast(Of WorldBankSourceIfo).Select(Function(s) s.sourceId))
+        Assert.Equal({"2", "11"}, sources.Cast(Of WorldBankSourceInfo).Select(Function(s) s.sourceId))
         Assert.Equal("11", parser.GetSourceId("Africa Development Indicators"))
     End Sub
 
     <Fact>
     Public Sub ReadsAPagedHeader()
-        Dim pageInfo As WordBankPageInfo = Nothing
+        Dim pageInfo As WorldBankPageInfo = Nothing
         Assert.True(ParserOn("[{""page"":2,""pages"":3,""per_page"":""25"",""total"":61},[]]").ReadHeaderInfo(pageInfo))
         Assert.Equal({2, 3, 25, 61}, {CInt(pageInfo.pageNumber), pageInfo.pages, pageInfo.perPage, pageInfo.total})
     End Sub

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Paging figures: pages in all, perPage items on each page, and total items overall.
 ''' </summary>
-Public Class WordBankPageInfo
+Public Class WorldBankPageInfo
     Public parent As Integer
     Public pageNumber As Double
     Public pages As Integer
