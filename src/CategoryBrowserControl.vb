@@ -1361,11 +1361,11 @@ Public Class CategoryBrowserControl
 
             For Each item As ListViewItem In ChildListView.SelectedItems
 
-                Dim row1 As String = item.Name
+                Dim itemName As String = item.Name
 
-                If Not item.Checked And Not IsNumeric(row1) And (row1 <> "..") Then
+                If Not item.Checked And Not IsNumeric(itemName) And (itemName <> "..") Then
 
-                    r(n) = row1
+                    r(n) = itemName
                     n = n + 1
                 End If
 
@@ -1753,8 +1753,8 @@ Public Class CategoryBrowserControl
             Else
 
                 Me.Cursor = Cursors.WaitCursor
-                Dim r_ = 0
-                ok = source.GetSeriesRelease(arg, r_)
+                Dim releaseId = 0
+                ok = source.GetSeriesRelease(arg, releaseId)
                 Me.Cursor = Cursors.Default
 
                 If ok Then
@@ -1762,8 +1762,8 @@ Public Class CategoryBrowserControl
                     ' Jump to the release
                     dropBreadCrumb()
                     ' The source is told about the release jump before LoadCategory requests it.
-                    source.PrepareJump(r_)
-                    LoadCategory(CInt(r_), item.Name)
+                    source.PrepareJump(releaseId)
+                    LoadCategory(CInt(releaseId), item.Name)
 
 
                 End If
@@ -1784,11 +1784,11 @@ Public Class CategoryBrowserControl
             If Not IsNumeric(arg) Then
 
                 Me.Cursor = Cursors.WaitCursor
-                Dim r_ = 0
-                Dim ok = source.GetSeriesRelease(arg, r_)
+                Dim releaseId = 0
+                Dim ok = source.GetSeriesRelease(arg, releaseId)
                 ' A series is resolved to its release id. If that lookup fails, the name stays
                 ' non-numeric and no link opens.
-                If ok Then arg = r_
+                If ok Then arg = releaseId
 
                 Me.Cursor = Cursors.Default
             End If

@@ -57,7 +57,7 @@ Public Class ServerDatabase
         Me.numberOfIndicatorsToEvaluate = 100
         tokenizer = New EViewsEdx.JsonReader()
         parser = New WorldBankParser(tokenizer)
-        Module1.serverUrl = server
+        WorldBankApi.serverUrl = server
         ' The shared wbp points to the parser of the most recently constructed instance.
         wbp = parser
     End Sub
@@ -107,7 +107,7 @@ Public Class ServerDatabase
     Public Sub ReadObject(ByVal objectId As String, ByVal destFreqInfo As String, ByRef attr As Object, ByRef vals As Object, ByRef ids As Object) Implements EViewsEdx.IDatabase.ReadObject
         Dim baseUrl As String = "https://" & serverUrl
         Dim strFreq As String = Nothing
-        Dim Pi As WorldBankPageInfo = Nothing
+        Dim pageInfo As WorldBankPageInfo = Nothing
         Dim initialObjectId As String = objectId
         Dim s As String = "?"
         Dim i As Integer
@@ -139,7 +139,7 @@ Public Class ServerDatabase
         Try
             If FetchUrl(url, content, code, True) Then
                 tokenizer.AttachToData(content)
-                If Not parser.ReadHeaderInfo(Pi) Then
+                If Not parser.ReadHeaderInfo(pageInfo) Then
                     Throw New COMException("", -2147220491)
                 End If
             Else
@@ -158,16 +158,16 @@ Public Class ServerDatabase
 
         ' A total of zero is not an error. The series is returned with its initialized attributes
         ' and no observations.
-        If Pi.total = 0 Then ' The series must not exist
+        If pageInfo.total = 0 Then ' The series must not exist
             parser.InitAttributeValues(strFreq & "/" & objectId)
             parser.ReadSeriesFromCache(attr, vals, ids)
             Exit Sub
         Else ' The series exists; so fetch all observations
             ' MRV is added only for frequency-qualified ids. Its value equals the total from the
             ' header, for example MRV=64 when the header reports 64 rows.
-            If initialObjectId.ToLower.Contains("?frequency") Then f = f & "&MRV=" & Pi.total
+            If initialObjectId.ToLower.Contains("?frequency") Then f = f & "&MRV=" & pageInfo.total
             ' The page size equals the total, so all observations arrive on one page.
-            Dim perPageClause As String = "&per_page=" & Pi.total
+            Dim perPageClause As String = "&per_page=" & pageInfo.total
             url = baseUrl & "/countries/" & strFreq & "/indicators/" & objectId & s & f & perPageClause
 
             Dim c2() As Byte = Nothing
@@ -262,7 +262,7 @@ Public Class ServerDatabase
     Public Sub ReadAllIndicators()
         Dim baseUrl As String = "https://" & serverUrl
         Dim strFreq As String = Nothing
-        Dim Pi As WorldBankPageInfo = Nothing
+        Dim pageInfo As WorldBankPageInfo = Nothing
         Dim url As String
         Dim f = "format=json"
 
@@ -279,7 +279,7 @@ Public Class ServerDatabase
             Else
                 If FetchUrl(url, content, code, True) Then
                     tokenizer.AttachToData(content)
-                    If Not parser.ReadHeaderInfo(Pi) Then
+                    If Not parser.ReadHeaderInfo(pageInfo) Then
                         Throw New COMException("server returned unexpected content", -2147219387)
                     End If
                 Else
@@ -295,7 +295,7 @@ Public Class ServerDatabase
 
                 ' The header request above returned the total number of indicators, so all of them
                 ' arrive on one page.
-                url = baseUrl & "/indicators?" & f & "&per_page=" & Pi.total
+                url = baseUrl & "/indicators?" & f & "&per_page=" & pageInfo.total
                 If Not FetchUrl(url, content2, code, True) Then
                     tokenizer.AttachToData(content2)
                     Dim errcode As Integer
@@ -357,8 +357,8 @@ Public Class ServerDatabase
     ' The metaserver calls this function to get the object attributes, which can be blank if there is no information on the server
     ' The object ID can be include frequency information if desired
     Public Sub ReadObjectAttributes(ByVal objectId As String, ByVal destFreqInfo As String, ByRef attr As Object) Implements EViewsEdx.IDatabase.ReadObjectAttributes
-        Dim thisReturn As DateTime
-        ReadObjectAttributesCore(objectId, destFreqInfo, attr, thisReturn)
+        Dim realtime As DateTime
+        ReadObjectAttributesCore(objectId, destFreqInfo, attr, realtime)
     End Sub
 
     ''' <summary>
@@ -368,7 +368,7 @@ Public Class ServerDatabase
     Private Sub ReadObjectAttributesCore(ByRef objectId As String, ByVal destFreqInfo As String, ByRef attr As Object, ByRef realtime As DateTime)
         Dim s As String = "?"
         Dim url As String = "https://" & serverUrl
-        Dim Pi As WorldBankPageInfo = Nothing
+        Dim pageInfo As WorldBankPageInfo = Nothing
 
         Dim i As Integer = objectId.LastIndexOf("/")
         ' The frequency test runs on the full id before the prefix is stripped. A "?frequency"
@@ -388,7 +388,7 @@ Public Class ServerDatabase
         Try
             If FetchUrl(url2, content, code, True) Then
                 tokenizer.AttachToData(content)
-                If Not parser.ReadHeaderInfo(Pi) Then
+                If Not parser.ReadHeaderInfo(pageInfo) Then
                     Throw New COMException("server returned unexpected content", -2147219387)
                 End If
             Else
@@ -406,11 +406,11 @@ Public Class ServerDatabase
         End Try
 
         ' When there are no observations, attr is left exactly as the caller passed it.
-        If Pi.total <= 0 Then Exit Sub
+        If pageInfo.total <= 0 Then Exit Sub
 
 
         ' Both MRV and per_page are set to the total, so one page holds every observation.
-        url2 = url & "/countries/" & countryId & "/indicators/" & objectId & s & strTmp & "&MRV=" & Pi.total & "&per_page=" & Pi.total
+        url2 = url & "/countries/" & countryId & "/indicators/" & objectId & s & strTmp & "&MRV=" & pageInfo.total & "&per_page=" & pageInfo.total
         Dim content2() As Byte = Nothing
         Try
             If FetchUrl(url2, content2, code, True) Then
@@ -499,7 +499,7 @@ Public Class ServerDatabase
         Dim ht As New Hashtable
         For Each jsi In al
             ' Matching pairs are kept only when the indicator is available for that country.
-            If Module1.IsIndicatorAvailableForCountry(jsi.countryId, jsi.indicatorId) Then
+            If WorldBankApi.IsIndicatorAvailableForCountry(jsi.countryId, jsi.indicatorId) Then
                 Dim search_key As String =
                     jsi.countryId & "/" & jsi.indicatorId
                 ' Hashtable.Add throws if the same country/indicator key is added twice.

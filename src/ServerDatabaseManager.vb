@@ -128,17 +128,17 @@ Public Class ServerDatabaseManager
     Public Shared Sub ParseClientInfo(ByRef appName As String, ByRef appVersion As Double, ByRef buildDate As Date, ByRef opts As Hashtable, clientInfo As String)
         Dim words As String() = clientInfo.Split(" "c)
         If words.Count >= 1 Then
-            Dim neviewsEdxNet As String = words(0)
-            Dim nameLen As Integer = Len(neviewsEdxNet)
+            Dim nameAndVersion As String = words(0)
+            Dim nameLen As Integer = Len(nameAndVersion)
             appVersion = -1
 
             ' Every suffix is tested and the longest numeric one wins, so "EViews12" gives name
             ' "EViews" and version 12. With no trailing digits, appName keeps its incoming value
             ' and the version stays -1.
             While nameLen > 0
-                Dim lastpart As String = neviewsEdxNet.Substring(nameLen - 1)
+                Dim lastpart As String = nameAndVersion.Substring(nameLen - 1)
                 If IsNumeric(lastpart) Then
-                    appName = Left(neviewsEdxNet, nameLen - 1)
+                    appName = Left(nameAndVersion, nameLen - 1)
                     appVersion = CDbl(lastpart)
                 End If
 

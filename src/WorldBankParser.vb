@@ -2869,17 +2869,17 @@ Class WorldBankParser
                 childSeriesNames(i) = seriesId
                 seriesInfo = cachedSeriesInfo(seriesId)
 
-                Dim description1 As String = Nothing
+                Dim seriesDescription As String = Nothing
                 ' A Nothing countryName compares equal to "" in VB, so the indicator name is used
                 ' instead. Example result: "Burkina Faso - BF/FI.AST.CVLT.ZS".
                 If (seriesInfo.countryName <> "") Then
-                    description1 = seriesInfo.countryName
+                    seriesDescription = seriesInfo.countryName
                 Else
-                    description1 = seriesInfo.indicatorName
+                    seriesDescription = seriesInfo.indicatorName
 
                 End If
 
-                childSeriesDescriptions(i) = description1 + " - " + seriesInfo.indicatorId
+                childSeriesDescriptions(i) = seriesDescription + " - " + seriesInfo.indicatorId
                 childSeriesAvailable(i) = seriesInfo.isAvailableForCountry
                 i = i + 1
             End While

@@ -1,6 +1,6 @@
 Imports EViewsEdx
 
-Module Module1
+Module WorldBankApi
 
     ''' <summary>
     ''' Host and path of the server the databases read from, with no scheme. ServerDatabase sets it.
