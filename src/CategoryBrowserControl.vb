@@ -1763,7 +1763,7 @@ Public Class CategoryBrowserControl
                     dropBreadCrumb()
                     ' The source is told about the release jump before LoadCategory requests it.
                     source.PrepareJump(releaseId)
-                    LoadCategory(CInt(releaseId), item.Name)
+                    LoadCategory(releaseId, item.Name)
 
 
                 End If

@@ -381,8 +381,7 @@ Public Class ServerDatabase
             objectId = Right(objectId, objectId.Length - i - 1)
         End If
 
-        Dim strTmp = "format=json"
-        Dim url2 As String = url & "/countries/" & countryId & "/indicators/" & objectId & s & strTmp & "&per_page=1&mrv=999999999"
+        Dim url2 As String = url & "/countries/" & countryId & "/indicators/" & objectId & s & "format=json&per_page=1&mrv=999999999"
         Dim code As HttpStatusCode
         Dim content() As Byte = Nothing
         Try
@@ -410,7 +409,7 @@ Public Class ServerDatabase
 
 
         ' Both MRV and per_page are set to the total, so one page holds every observation.
-        url2 = url & "/countries/" & countryId & "/indicators/" & objectId & s & strTmp & "&MRV=" & pageInfo.total & "&per_page=" & pageInfo.total
+        url2 = url & "/countries/" & countryId & "/indicators/" & objectId & s & "format=json&MRV=" & pageInfo.total & "&per_page=" & pageInfo.total
         Dim content2() As Byte = Nothing
         Try
             If FetchUrl(url2, content2, code, True) Then
@@ -468,7 +467,6 @@ Public Class ServerDatabase
 
     Public Sub SearchByAttributes(ByVal searchExpression As String, ByVal attrNames As String) Implements EViewsEdx.IDatabase.SearchByAttributes
         lastSearchExpression = searchExpression
-        Dim tmpHashtable As New Hashtable
 
         Dim tmp As Integer = 0
 
@@ -521,7 +519,6 @@ Public Class ServerDatabase
         Dim jsi As WorldBankSeriesInfo = Nothing
 
         searchEnumerator = parser.GetCachedSeriesEnumerator(Nothing)
-        Dim whileIteration As Integer = 0
 
         While True
             If Not (searchEnumerator.MoveNext) Then
@@ -532,7 +529,6 @@ Public Class ServerDatabase
                     If Not allCountriesEnumerator.MoveNext Then
                         searchEnumerator = Nothing
                         Me.allCountriesEnumerator = Nothing
-                        whileIteration = indicatorArrayList.Count
                         Return False ' No more results
                     Else
                         ' Reset followed by MoveNext starts the indicator list again at its first
@@ -550,9 +546,6 @@ Public Class ServerDatabase
 
             Dim strBuff As String = LCase(cty.countryIso2Code & "/" & jsi.indicatorId)
             If strBuff Like likeStr Then
-                ' Check for a match on the indicator name
-                Dim key_value As String = (cty.countryIso2Code & "/" & jsi.indicatorId)
-
                 ' Each match gets its own object, since one indicator matches in several countries.
                 indicatorArrayList.Add(New WorldBankSeriesInfo With {.indicatorId = jsi.indicatorId, .indicatorDescr = jsi.indicatorName,
                     .indicatorFreq = jsi.indicatorFreq, .countryId = cty.countryIso2Code})
@@ -1054,12 +1047,10 @@ Public Class ServerDatabase
     End Function
 
     Public Function GetCategoryParent(ByVal categoryId As Integer) As String Implements EViewsEdx.IDatabase.GetCategoryParent
-        Const methodName As String = "GetCategoryParent"
         Return parser.GetCategoryParent(categoryId)
     End Function
 
     Public Function GetCategoryLocation(ByVal categoryId As Integer) As String Implements EViewsEdx.IDatabase.GetCategoryLocation
-        Const methodName As String = "GetCategoryLocation"
         Return parser.GetCategoryLocation(categoryId)
     End Function
 

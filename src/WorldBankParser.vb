@@ -190,7 +190,7 @@ Class WorldBankParser
             Dim seriesInfo As WorldBankSeriesInfo = CType(e.Value, WorldBankSeriesInfo)
             If seriesInfo.parent = category Then
                 Dim idKey As String = CStr(e.Key())
-                toAdd.Add(idKey, CType(seriesInfo, WorldBankSeriesInfo))
+                toAdd.Add(idKey, seriesInfo)
             End If
         End While
         Return toAdd.GetEnumerator()
@@ -562,27 +562,27 @@ Class WorldBankParser
                 If (t <> JsonTokenType.JSON_NUMBER) Then
                     Return False
                 End If
-                pageInfo.pageNumber = CDbl((val))
+                pageInfo.pageNumber = CDbl(val)
             ElseIf (val = "pages") Then
                 ReadToken()
                 If (t <> JsonTokenType.JSON_NUMBER) Then
                     Return False
                 End If
-                pageInfo.pages = CInt((val))
+                pageInfo.pages = CInt(val)
 
             ElseIf (val = "per_page") Then
                 ReadToken()
                 ' per_page may come as a number or as a string such as "50", and CInt converts
                 ' either. A Nothing value leaves perPage unchanged.
                 If (val IsNot Nothing) Then
-                    pageInfo.perPage = CInt((val))
+                    pageInfo.perPage = CInt(val)
                 End If
             ElseIf (val = "total") Then
                 ReadToken()
                 If (t <> JsonTokenType.JSON_NUMBER) Then
                     Return False
                 End If
-                pageInfo.total = CInt((val))
+                pageInfo.total = CInt(val)
             ElseIf val = "lastupdated" Then
                 ReadToken()
                 'date can be null
@@ -782,7 +782,7 @@ Class WorldBankParser
                     If (parentId >= 0) Then
                         categoryInfo.parent = parentId
                     End If
-                    cachedCategoryInfo.Add(catId, CType(categoryInfo, WorldBankCategoryInfo))
+                    cachedCategoryInfo.Add(catId, categoryInfo)
                 Else
                     If parentId >= 0 Then
                         If (categoryInfo.parent <> parentId) Then
@@ -863,7 +863,7 @@ Class WorldBankParser
                         categoryInfo.description = countryInfo.countryName
                         categoryInfo.link = countryInfo.countryIso2Code
 
-                        cachedCategoryInfo.Add(catId, CType(categoryInfo, WorldBankCategoryInfo))
+                        cachedCategoryInfo.Add(catId, categoryInfo)
                     Else
                         If parentId >= 0 Then
                             If (categoryInfo.parent <> parentId) Then
@@ -1142,7 +1142,7 @@ Class WorldBankParser
                 seriesInfo.parent = parentId
                 seriesInfo.location = indicatorsDataInfo.location
                 If Not cachedSeriesInfo.Contains(indicatorsDataInfo.indicatorId) Then
-                    cachedSeriesInfo.Add(indicatorsDataInfo.indicatorId, CType(seriesInfo, WorldBankSeriesInfo))
+                    cachedSeriesInfo.Add(indicatorsDataInfo.indicatorId, seriesInfo)
                 End If
             Else
                 If parentId >= 0 Then
@@ -1184,7 +1184,6 @@ Class WorldBankParser
 
         Dim seriesNo As Integer = 0
 
-        Dim i As Integer
 
         ' A count of -1 hides the attribute buffer until this element is fully read. A failed
         ' parse returns with the count still at -1.
@@ -2206,9 +2205,9 @@ Class WorldBankParser
                             ' add new topicinfo
                             If topicinfo Is Nothing Then
                                 topicinfo = New WorldBankTopicInfo
-                                topicinfo.topicId = CStr(topicId)
+                                topicinfo.topicId = topicId
                                 topicinfo.topicName = topicValue
-                                topics.Add(CStr(topicId), CType(topicinfo, WorldBankTopicInfo))
+                                topics.Add(topicId, topicinfo)
                             End If
 
 
@@ -2572,7 +2571,7 @@ Class WorldBankParser
 
                                 categoryInfo.parent = parentId
                                 categoryInfo.link = indicatorId
-                                cachedCategoryInfo.Add(iLocation, CType(categoryInfo, WorldBankCategoryInfo))
+                                cachedCategoryInfo.Add(iLocation, categoryInfo)
 
                             Else
                                 If parentId >= 0 Then
@@ -2937,7 +2936,7 @@ Class WorldBankParser
     Public Shared Function TagLookup(tagId As String) As WorldBankTagInfo
 
         InitializeTagGroupTable()
-        Dim tagInfo As WorldBankTagInfo = (CType(TagTable(tagId), WorldBankTagInfo))
+        Dim tagInfo As WorldBankTagInfo = CType(TagTable(tagId), WorldBankTagInfo)
 
         Return tagInfo
     End Function
